@@ -1,0 +1,7 @@
+Namespace Interfaces
+
+    Public Interface ITypeMapping
+
+    End Interface
+
+End Namespace
