@@ -16,7 +16,7 @@ Public Class BaseColumnSort
     ''' </summary>
     Public ReadOnly Property CurrSortKey As String
         Get
-            Return column & "_" & If(dir = Interfaces.ISymbolList.SortEnum.Ascending, "asc", "desc")
+            Return column & "_" & If(dir = Interfaces.ISymbolList.SortEnum.Asc, "asc", "desc")
         End Get
     End Property
 
@@ -42,27 +42,27 @@ Public Class PortfolioColumnSort
     Public Shared nextState As Dictionary(Of String, PortfolioColumnSort)
     Shared Sub New()
         nextState = New Dictionary(Of String, PortfolioColumnSort)
-        nextState.Add("shares_desc", New PortfolioColumnSort("shares", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("shares_asc", New PortfolioColumnSort("value", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("shares_desc", New PortfolioColumnSort("shares", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("shares_asc", New PortfolioColumnSort("value", Interfaces.ISymbolList.SortEnum.Desc))
 
 
-        nextState.Add("value_desc", New PortfolioColumnSort("value", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("value_asc", New PortfolioColumnSort("shares", Interfaces.ISymbolList.SortEnum.Descending))
-        nextState.Add("last_desc", New PortfolioColumnSort("last", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("last_asc", New PortfolioColumnSort("pctchange", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("value_desc", New PortfolioColumnSort("value", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("value_asc", New PortfolioColumnSort("shares", Interfaces.ISymbolList.SortEnum.Desc))
+        nextState.Add("last_desc", New PortfolioColumnSort("last", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("last_asc", New PortfolioColumnSort("pctchange", Interfaces.ISymbolList.SortEnum.Desc))
 
-        nextState.Add("pctchange_desc", New PortfolioColumnSort("pctchange", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("pctchange_asc", New PortfolioColumnSort("last", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("pctchange_desc", New PortfolioColumnSort("pctchange", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("pctchange_asc", New PortfolioColumnSort("last", Interfaces.ISymbolList.SortEnum.Desc))
 
-        nextState.Add("daypl_desc", New PortfolioColumnSort("daypl", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("daypl_asc", New PortfolioColumnSort("daypl", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("daypl_desc", New PortfolioColumnSort("daypl", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("daypl_asc", New PortfolioColumnSort("daypl", Interfaces.ISymbolList.SortEnum.Desc))
 
-        nextState.Add("unreal_desc", New PortfolioColumnSort("unreal", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("unreal_asc", New PortfolioColumnSort("unrealpct", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("unreal_desc", New PortfolioColumnSort("unreal", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("unreal_asc", New PortfolioColumnSort("unrealpct", Interfaces.ISymbolList.SortEnum.Desc))
 
 
-        nextState.Add("unrealpct_desc", New PortfolioColumnSort("unrealpct", Interfaces.ISymbolList.SortEnum.Ascending))
-        nextState.Add("unrealpct_asc", New PortfolioColumnSort("unreal", Interfaces.ISymbolList.SortEnum.Descending))
+        nextState.Add("unrealpct_desc", New PortfolioColumnSort("unrealpct", Interfaces.ISymbolList.SortEnum.Asc))
+        nextState.Add("unrealpct_asc", New PortfolioColumnSort("unreal", Interfaces.ISymbolList.SortEnum.Desc))
 
     End Sub
 
@@ -101,39 +101,39 @@ Public Class PortfolioColumnSort
                 If column = "shares" OrElse column = "entry" OrElse column = "value" Then
                     Return PortfolioColumnSort.nextState(CurrSortKey)
                 Else
-                    Return New PortfolioColumnSort("value", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                    Return New PortfolioColumnSort("value", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
                 End If
             ' "pctchange" and "last" are accepted as aliases for the price category.
             Case "price", "pctchange", "last"
                 If column = "last" OrElse column = "pctchange" Then
                     Return PortfolioColumnSort.nextState(CurrSortKey)
                 Else
-                    Return New PortfolioColumnSort("last", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                    Return New PortfolioColumnSort("last", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
                 End If
             Case "change"
                 If column = "unreal" OrElse column = "unrealpct" Then
                     Return PortfolioColumnSort.nextState(CurrSortKey)
                 Else
-                    Return New PortfolioColumnSort("unreal", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                    Return New PortfolioColumnSort("unreal", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
                 End If
             ' symbol and daypl have no table entries. Tapping the same column flips its direction,
             ' and a first tap starts descending.
             Case "symbol"
                 If column = "symbol" Then
-                    Return New PortfolioColumnSort("symbol", If(dir = RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Ascending, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Ascending))
+                    Return New PortfolioColumnSort("symbol", If(dir = RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Asc, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Asc))
                 Else
-                    Return New PortfolioColumnSort("symbol", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                    Return New PortfolioColumnSort("symbol", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
                 End If
             Case "daypl"
                 If column = "daypl" Then
-                    Return New PortfolioColumnSort("daypl", If(dir = RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Ascending, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Ascending))
+                    Return New PortfolioColumnSort("daypl", If(dir = RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Asc, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc, RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Asc))
                 Else
-                    Return New PortfolioColumnSort("daypl", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                    Return New PortfolioColumnSort("daypl", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
                 End If
 
             ' An unknown category resets to unrealpct descending.
             Case Else
-                Return New PortfolioColumnSort("unrealpct", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Descending)
+                Return New PortfolioColumnSort("unrealpct", RALNELOR.Mobile.Interfaces.ISymbolList.SortEnum.Desc)
         End Select
 
     End Function

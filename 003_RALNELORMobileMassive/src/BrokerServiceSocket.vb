@@ -123,7 +123,7 @@ Public Class BrokerServiceSocket
     Public Function Handle(mainType As Byte, subType As Byte, bytes() As Byte, client As IPacketSender) As Boolean Implements IPacketHandler.Handle
         If mainType = MobileDataPackage.PackageType.Broker Then
             Dim rp As New RALNELOR.Mobile.Massive.Socket.Packets.RequestResultPacket(bytes)
-            Select Case rp.PayloadType
+            Select Case rp.ForRequest
 
                 Case MobileDataPackage.RequestType.GetAccounts
                     UpdateLocalAccountCache(rp)

@@ -3,9 +3,9 @@ Imports System.IO
 Imports System.Runtime.Serialization
 Imports RALNELOR.Utils.Cache.Externals
 Imports RALNELOR.Mobile.Interfaces
-Imports RALNELOR.Mobile.Interfaces.IOrder
-Imports RALNELOR.Mobile.Interfaces.IOrderRequest
-Imports RALNELOR.Mobile.Interfaces.IOrderManager
+Imports OrderTypeEnum = RALNELOR.Mobile.Interfaces.IOrder.OrderTypeEnum
+Imports StatusType = RALNELOR.Mobile.Interfaces.IOrder.StatusType
+Imports eOrderSetting = RALNELOR.Mobile.Interfaces.IOrder.eOrderSetting
 
 Public Class Order
     Implements IOrder

@@ -381,8 +381,11 @@ Public MustInherit Class MobileDataPackage
         Authenticate = 1
         UpdateAuth = 2
         GetUserItem = 3
+        Auth = 4
+        UserItemList = 5
         SystemList = 6
         NameIDList = 7
+        List = 8
 
         ListContent = 10
 
@@ -400,6 +403,15 @@ Public MustInherit Class MobileDataPackage
 
         BrokerRequest = 50
         BrokerEvent = 51
+        Broker = 52
+    End Enum
+
+    Public Enum RequestType As Byte
+        PlaceOrder = BrokerRequestTypes.PlaceOrder
+        GetAccounts = BrokerRequestTypes.Accounts
+        GetOrders = BrokerRequestTypes.Orders
+        Login = 10
+        GetSystemLists = 11
     End Enum
 
     Public Enum BrokerRequestTypes As Byte

@@ -1,4 +1,4 @@
-Imports MobileDataPackage
+Imports RALNELOR.Mobile.Massive.MobileDataPackage
 Imports RALNELOR.Mobile.Interfaces
 Imports RALNELOR.Mobile.Massive.Socket.Packets
 
@@ -7,7 +7,7 @@ Public Class UserItemServiceSocket
 
     Implements IPacketHandler
 
-    Sub New(log As RALNELOR.Mobile.Interfaces.ILog, sender As RALNELOR.Mobile.Interfaces.IPacketSender)
+    Sub New(log As ILog, sender As IPacketSender)
         MyBase.New(log, sender)
     End Sub
 
@@ -21,7 +21,7 @@ Public Class UserItemServiceSocket
     ''' Routes every packet to HandleRequestResult and ignores the main type, the sub type and the
     ''' client, so HandleTypes is the only filter on what gets parsed here.
     ''' </summary>
-    Public Function Handle(mainType As Byte, subType As Byte, bytes As Byte(), Optional client As Interfaces.IPacketSender = Nothing) As Boolean Implements IPacketHandler.Handle
+    Public Function Handle(mainType As Byte, subType As Byte, bytes As Byte(), client As IPacketSender) As Boolean Implements IPacketHandler.Handle
         Dim pack = New RequestResultPacket(bytes)
         Return HandleRequestResult(pack)
     End Function

@@ -11,6 +11,11 @@ Public Class WatchListViewState
         Forex
         WatchList
         Portfolio
+        Brokerage
+        Filter
+        ComponentList
+        Scans
+        PersonaListWL
     End Enum
 
     ''' <summary>

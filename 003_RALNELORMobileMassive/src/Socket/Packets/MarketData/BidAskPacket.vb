@@ -1,5 +1,4 @@
 Imports RALNELOR.Mobile.Massive.Socket.Packets
-Imports RALNELOR.Mobile.Massive.Stock
 
 Namespace Socket.Packets.MarketData
 
@@ -28,7 +27,7 @@ Namespace Socket.Packets.MarketData
                     ' The flags byte sets the width of every field after it, so it has to be read
                     ' before any of them.
                     Dim Options As CompressionOptions = BR.ReadByte
-                    Dim tmpBid As New Stock.BidAsk
+                    Dim tmpBid As New BidAsk
 
                     If Options.HasFlag(CompressionOptions.StockIDShort) Then
                         tmpBid.SymbolID = BR.ReadUInt16
