@@ -43,7 +43,7 @@ Public Class Mapping(Of LeftType, RightType)
         If LeftGet Is Nothing Then Throw New System.ArgumentNullException("LeftGet")
         If LeftSet Is Nothing Then Throw New System.ArgumentNullException("LeftSet")
         If RightGet Is Nothing Then Throw New System.ArgumentNullException("RightGet")
-        If RightGet Is Nothing Then Throw New System.ArgumentNullException("RightSet")
+        If RightSet Is Nothing Then Throw New System.ArgumentNullException("RightSet")
         Me.LeftGet = LeftGet
         Me.LeftSet = LeftSet
         Me.RightGet = RightGet

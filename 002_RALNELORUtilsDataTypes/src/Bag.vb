@@ -62,14 +62,14 @@ Public Class Bag(Of T)
 
     ''' <summary>
     ''' Lowers the count by one and drops the item once its count reaches zero. Returns the
-    ''' remaining count while some remain, and -1 when the item is absent.
+    ''' remaining count (0 once the last copy goes), and -1 when the item is absent.
     ''' </summary>
     Public Function RemoveOne(ByVal item As T) As Integer
         If Items.ContainsKey(item) Then
             Items(item) -= 1
             Dim newval = Items(item)
             If newval = 0 Then
-                Return Remove(item)
+                Remove(item)
             End If
             Return newval
         End If

@@ -109,7 +109,7 @@ Public MustInherit Class BaseLogger
   ''' </summary>
   Protected Function LogEventToString(ByVal logName As String, ByVal le As ILogEvent) As String
     Dim sb As New System.Text.StringBuilder
-    If Not String.IsNullOrEmpty(Me.Name) Then
+    If Not String.IsNullOrEmpty(logName) Then
       sb.Append(logName)
       sb.Append(SeparatorChar)
     End If

@@ -210,7 +210,7 @@ Public Class Mapping(Of LeftType, RightType)
         If RightGet Is Nothing Then
             Throw New ArgumentNullException("RightGet")
         End If
-        If RightGet Is Nothing Then
+        If RightSet Is Nothing Then
             Throw New ArgumentNullException("RightSet")
         End If
         Me.LeftGet = LeftGet

@@ -49,10 +49,11 @@ Public Class TimedCache(Of Value)
     End Sub
 
     Public Function TryGetValue(ByRef item As Value) As Boolean
-        ' Goes through Item, so a successful read also renews the sliding window. A stored
-        ' Nothing gives False.
+        ' Goes through Item, so a successful read also renews the sliding window. An expired
+        ' value and a stored Nothing give False.
+        Dim hit = Not Me.Expired()
         item = Me.Item
-        Return item IsNot Nothing
+        Return hit AndAlso item IsNot Nothing
     End Function
 
     Public ReadOnly Property Item As Value
@@ -176,8 +177,9 @@ Public Class TimedCache(Of Key, Value)
 
     Public Function TryGetValue(key As Key, ByRef item As Value) As Boolean
         ' Returns False for an expired or missing key and also for a stored Nothing.
+        Dim hit = Exists(key)
         item = Me.Item(key)
-        Return item IsNot Nothing
+        Return hit AndAlso item IsNot Nothing
     End Function
 
 

@@ -54,11 +54,17 @@ Public Class TimedDictionaryCache(Of Key, Value)
     End Property
 
     ''' <summary>
-    ''' True whenever the key is present, even if its entry has expired.
+    ''' True while the key is present and its entry has not expired.
     ''' </summary>
     Public Function Exists(key As Key) As Boolean
         Dim cached As TimedCache(Of Value) = Nothing
-        Return (Me._cache.TryGetValue(key, cached))
+        Return (Me._cache.TryGetValue(key, cached)) AndAlso Not cached.Expired()
+    End Function
+
+    Public Function TryGetValue(key As Key, ByRef item As Value) As Boolean
+        Dim cached As TimedCache(Of Value) = Nothing
+        item = Nothing
+        Return Me._cache.TryGetValue(key, cached) AndAlso cached.TryGetValue(item)
     End Function
 
 End Class
@@ -98,9 +104,9 @@ Public Class TimedDictionaryCacheFetch(Of KEY, VALUE)
     End Sub
 
     Public Function [Get](k As KEY) As VALUE
-        Dim v = Me._Cache(k)
+        Dim v As VALUE = Nothing
         ' A cached Nothing counts as a miss, so it is fetched again.
-        If v IsNot Nothing Then Return v
+        If Me._Cache.TryGetValue(k, v) Then Return v
         Dim fetched = FetchMethod.Invoke(k)
         If fetched.Item2 Then
             Me.Add(k, fetched.Item1)

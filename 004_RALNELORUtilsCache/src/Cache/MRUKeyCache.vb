@@ -106,7 +106,7 @@ Namespace Cache
                 Throw New ArgumentException("Key cannot be null", "key")
             End If
             '' Check cache size....
-            If Me.mCache.Count >= Me.MaxCacheSize Then
+            If Me.mCache.Count >= Me.MaxCacheSize AndAlso Not Me.mCache.ContainsKey(key) Then
                 ' Eviction happens before the insert, so the count stays at MaxCacheSize after the
                 ' new entry is added.
                 TrimCacheSize()
