@@ -131,8 +131,12 @@ Public Class BrokerServiceSocket
                     HandlePlaceOrderResult(rp)
                 Case MobileDataPackage.RequestType.GetOrders
                     UpdateLocalOrderCache(rp)
+                Case Else
+                    Return False
             End Select
+            Return True
         End If
+        Return False
     End Function
 
 End Class

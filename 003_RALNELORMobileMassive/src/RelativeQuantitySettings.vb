@@ -60,7 +60,7 @@ Public Class RelativeQuantitySettings
       Case eQuantityRelativeTo.ePercentCash
         ret = CStr(mRelativePercent) & "% of cash"
       Case eQuantityRelativeTo.eDollars
-        ret = "$" + DisplayUtils.formatLargeNumber(CDbl(mRelativeDollars), "0.00")
+        ret = "$" + DisplayUtils.formatLargeNumber(CDbl(mRelativeDollars), 2)
       Case eQuantityRelativeTo.eValue
         Return ""
     End Select
