@@ -11,6 +11,7 @@ using System.Threading.Tasks;
 using Android.App;
 using RALNELOR.Mobile.Massive.ViewModel;
 using RALNELOR.Mobile.TC2000.Droid.Commands;
+using RALNELOR.Mobile.TC2000.Droid.Utils;
 
 namespace RALNELOR.Mobile.TC2000.Droid
 {

@@ -37,6 +37,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             this.registerSingleton(new AppState());
             this.registerSingleton (new UserService ());
             this.registerSingleton<RALNELOR.Mobile.Massive.ILog>(new AppLog());
+            ClientPacketHandler.Instance = new ClientPacketHandler(Resolve<RALNELOR.Mobile.Massive.ILog>());
         }
 
         public void registerSingleton<T>(T singleton)

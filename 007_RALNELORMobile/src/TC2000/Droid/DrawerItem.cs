@@ -20,7 +20,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			Trade,
 			Orders,
 			SignOut,
-			About
+			About,
+			MarketMovers
 		}
 
 		public DrawerItem(int icon, string name, DrawerType type)

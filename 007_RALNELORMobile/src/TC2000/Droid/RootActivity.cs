@@ -528,7 +528,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
         async void LoadUserWatchLists()
         {
-            var fragment = new SimpleListFragment(WatchListViewState.ListModeEnum.Watchlist, "WatchLists", null);
+            var fragment = new SimpleListFragment(WatchListViewState.ListModeEnum.WatchList, "WatchLists", null);
 
             clearBackStackAndShow(fragment);
 

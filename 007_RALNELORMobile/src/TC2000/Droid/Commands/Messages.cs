@@ -31,6 +31,28 @@ namespace RALNELOR.Mobile.TC2000.Droid.Commands
 
     }
 
+    /// <summary>
+    /// Asks the root screen to open a list; AppStorage keeps the last one as JSON, which the
+    /// constructor's parameter names let JsonConvert read back.
+    /// </summary>
+    class ShowWatchList : BaseCommand
+    {
+        public ShowWatchList(string listID, string Title, WatchListViewState.ListModeEnum Mode) : base()
+        {
+            this.listID = listID;
+            this.Title = Title;
+            this.Mode = Mode;
+        }
+        public string listID { get; set; }
+        public string Title { get; set; }
+        public WatchListViewState.ListModeEnum Mode { get; set; }
+
+        public bool Empty()
+        {
+            return string.IsNullOrEmpty(listID);
+        }
+    }
+
 
     class ActiveSymbol : BaseCommand
     {

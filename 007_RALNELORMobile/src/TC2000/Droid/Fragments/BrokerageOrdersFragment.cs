@@ -11,7 +11,6 @@ using Android.OS;
 using Android.Views;
 using Android.Widget;
 using RALNELOR.Mobile.TC2000.Droid.Adapters;
-using TC2000_Cloud_Mobile.Droid.Logging;
 using RALNELOR.Mobile.Legacy;
 using RALNELOR.Mobile.Interfaces;
 using RALNELOR.Mobile.Massive;
@@ -70,7 +69,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         /// Starts on "LastActivity", which none of the header cases in setSortColor match, so the
         /// unreal column carries the arrow at first.
         /// </summary>
-        OrdersColumnSort sort = new OrdersColumnSort("LastActivity", ISymbolList.SortEnum.ASC);
+        OrdersColumnSort sort = new OrdersColumnSort("LastActivity", ISymbolList.SortEnum.Asc);
 
         DateTime LastScroll;
 
@@ -268,7 +267,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
 
             // Ascending shows the down arrow and descending the up arrow.
-            var arrow = sort.dir == ISymbolList.SortEnum.ASC ? Resource.Drawable.arrow_down_float : Resource.Drawable.arrow_up_float;
+            var arrow = sort.dir == ISymbolList.SortEnum.Asc ? Resource.Drawable.arrow_down_float : Resource.Drawable.arrow_up_float;
             var drawable = Context.GetDrawable(arrow);
 
 
