@@ -7,6 +7,7 @@ using RALNELOR.Mobile.TC2000.Droid.Adapters;
 using RALNELOR.Mobile.TC2000.Droid.activities;
 using RALNELOR.Mobile.Legacy;
 using RALNELOR.Mobile.Massive;
+using RALNELOR.Mobile.Interfaces;
 using RALNELOR.Mobile.TC2000.Droid.Utils;
 using Android.App;
 using Android.Graphics;
@@ -228,7 +229,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             order.OrdrType = OrderTypeForIndex(_orderType.SelectedItemPosition);
             order.TimeInForce = TIFForIndex(_TIF.SelectedItemPosition);
             // Position 0 of the side list is buy; any other position is sell.
-            order.Side = _Side.SelectedItemPosition == 0 ? Order.OrderSide.BUY : Order.OrderSide.SELL;
+            order.Side = _Side.SelectedItemPosition == 0 ? IOrder.OrderSide.Buy : IOrder.OrderSide.Sell;
             order.Source = "Mobile-" + appInfo.Device.Platform.ToString() + " " + appInfo.Device.Model;
             return order;
         }
@@ -262,14 +263,14 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
         }
 
-        void ConfigureUIForOrderType(Order.OrderTypeEnum type)
+        void ConfigureUIForOrderType(IOrder.OrderTypeEnum type)
         {
             switch (type)
             {
-                case Order.OrderTypeEnum.Market:
+                case IOrder.OrderTypeEnum.Market:
                     _limitRow.Visibility = ViewStates.Gone;
                     break;
-                case Order.OrderTypeEnum.Limit:
+                case IOrder.OrderTypeEnum.Limit:
                     _limitRow.Visibility = ViewStates.Visible;
                     break;
             }
@@ -279,44 +280,44 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         /// Indexes must follow the order of the duration entries; any index past 3 falls back to
         /// DAY.
         /// </summary>
-        Order.TIFEnum TIFForIndex(int idx)
+        IOrder.TIFEnum TIFForIndex(int idx)
         {
             switch (idx)
             {
                 case 0:
-                    return Order.TIFEnum.DAY;
+                    return IOrder.TIFEnum.DAY;
                 case 1:
-                    return Order.TIFEnum.PointAndFigure;
+                    return IOrder.TIFEnum.PointAndFigure;
                 case 2:
-                    return Order.TIFEnum.GTD;
+                    return IOrder.TIFEnum.GTD;
                 case 3:
-                    return Order.TIFEnum.GTC;
+                    return IOrder.TIFEnum.GTC;
                 default:
-                    return Order.TIFEnum.DAY;
+                    return IOrder.TIFEnum.DAY;
             }
         }
         /// <summary>
         /// Indexes must follow the order of the order type entries; any index past 5 falls back to
         /// Market.
         /// </summary>
-        Order.OrderTypeEnum OrderTypeForIndex(int idx)
+        IOrder.OrderTypeEnum OrderTypeForIndex(int idx)
         {
             switch (idx)
             {
                 case 0:
-                    return Order.OrderTypeEnum.Market;
+                    return IOrder.OrderTypeEnum.Market;
                 case 1:
-                    return Order.OrderTypeEnum.Limit;
+                    return IOrder.OrderTypeEnum.Limit;
                 case 2:
-                    return Order.OrderTypeEnum.Stop;
+                    return IOrder.OrderTypeEnum.Stop;
                 case 3:
-                    return Order.OrderTypeEnum.Trail;
+                    return IOrder.OrderTypeEnum.TrailingStop;
                 case 4:
-                    return Order.OrderTypeEnum.StopLimit;
+                    return IOrder.OrderTypeEnum.StopLimit;
                 case 5:
-                    return Order.OrderTypeEnum.TrailLimit;
+                    return IOrder.OrderTypeEnum.TrailingStopLimit;
                 default:
-                    return Order.OrderTypeEnum.Market;
+                    return IOrder.OrderTypeEnum.Market;
             }
         }
     }
