@@ -66,7 +66,7 @@ Public Class ListData
                 Case "percent"
                     dir = "desc"
                     Exit Select
-                Case "symbol"
+                Case "sym"
                     dir = "asc"
                     Exit Select
             End Select

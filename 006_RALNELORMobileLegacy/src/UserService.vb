@@ -104,7 +104,7 @@ Public Class UserService
         email = WebUtility.UrlEncode(email)
         Try
 
-            Dim path As String = getApiUrl(String.Format("EmailExists?email={0}", email, getAppInfoParams(appInfo)))
+            Dim path As String = getApiUrl(String.Format("EmailExists?email={0}{1}", email, getAppInfoParams(appInfo)))
 
 
             log.Log("GET {0}", path)
@@ -167,7 +167,7 @@ Public Class UserService
         email = WebUtility.UrlEncode(email)
         Try
 
-            Dim path As String = getApiUrl(String.Format("ForgotPassword?email={0}", email, getAppInfoParams(appInfo)))
+            Dim path As String = getApiUrl(String.Format("ForgotPassword?email={0}{1}", email, getAppInfoParams(appInfo)))
 
             log.Log("GET {0}", path)
 

@@ -60,8 +60,8 @@ Public Class ListRepository
         End Select
 
         ld.sort = sortCol
-        ' Any direction other than Ascending is sent as "desc".
-        If symList.SortDir = ISymbolList.SortEnum.Ascending Then
+        ' Any direction other than Asc is sent as "desc".
+        If symList.SortDir = ISymbolList.SortEnum.Asc Then
             ld.dir = "asc"
         Else
             ld.dir = "desc"
@@ -70,7 +70,7 @@ Public Class ListRepository
     End Sub
 
     Private Function CreateFrom(list As ISymbolList, name As String, count As Integer, data As IEnumerable(Of ISymbolSnapshot), filter As String) As SymbolList
-        Dim nList As New SymbolList(list.ID, count, list.ListType, data, list.SortColumn, list.SortDir, name, filter)
+        Dim nList As New SymbolList(list.ID, count, list.ListType, data, list.SortColumn, list.SortDir, name, filter, list.AsOfDate)
         nList.Page = list.Page
         Return nList
     End Function
@@ -101,7 +101,7 @@ Public Class ListRepository
         ld.sort = "price"
 
         ' A new list starts with no data and a count of 0, so the first page is the whole result.
-        Dim list As New SymbolList(listID, 0, type, name, filter)
+        Dim list As New SymbolList(listID, 0, type, name, filter, Nothing)
 
         SetSort(ld, list)
 
@@ -134,7 +134,7 @@ Public Class ListRepository
     End Function
     
 
-    Public Async Function LoadMore(list As ISymbolList) As Task(Of ISymbolList)
+    Public Async Function LoadMore(list As ISymbolList) As Task(Of ISymbolList) Implements IListRepository.LoadMore
         ' Only fetches when more rows remain. Otherwise the same list is returned.
         If list.VirtualCount < list.Count Then
             Dim ld = dataMapper.CreateFrom(list)
