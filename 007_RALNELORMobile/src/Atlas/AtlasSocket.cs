@@ -4,9 +4,7 @@ using System.Linq;
 using System.Net.Sockets;
 using System.IO;
 using RALNELOR.Mobile.Massive;
-using RALNELOR.Mobile.RSACrypt1;
 using System.Security.Cryptography;
-using OBDATEC.Hash;
 using RALNELOR.Mobile.AESCrypt1;
 
 namespace RALNELOR.Mobile.Atlas
@@ -105,6 +103,10 @@ namespace RALNELOR.Mobile.Atlas
                         return;
                     }
 
+                    SharedKey = null;
+                    SmallSharedKey = null;
+                    HashKey = null;
+                    mLastPacketReceiveTime = new DateTime(0);
                     onConnectStatusChanged(eConnectedStatus.Disconnected);
                     mIsShutdown = true;
                 }
@@ -505,6 +507,11 @@ namespace RALNELOR.Mobile.Atlas
         #endregion
         internal static string GetSecureKey(eSecureKey aKeyID)
         {
+            string setKey = Environment.GetEnvironmentVariable("RALNELOR_SOCKET_KEY");
+            if (!string.IsNullOrEmpty(setKey))
+            {
+                return setKey;
+            }
             switch (aKeyID)
             {
                 case eSecureKey.Ordering:
@@ -582,7 +589,7 @@ namespace RALNELOR.Mobile.Atlas
                         {
                             while (ms2.Position < ms2.Length)
                             {
-                                int len = (int)Math.Max(50 ,(int)(ms2.Length - ms2.Position));
+                                int len = (int)Math.Min(50 ,(int)(ms2.Length - ms2.Position));
                                 byte[] tmp = r.ReadBytes(len);
                                 byte[] E = Encrypt.Encrypt(tmp);
                                 w.Write(E.Length);
