@@ -66,12 +66,12 @@ namespace RALNELOR.Mobile.Atlas
             _handler.Handle(DP.MainType, DP.SubType, DP.Data, this);
         }
 
-        public void Send(IPacketSerializeable packet)
+        public void Send(MobileDataPackage packet)
         {
             SendData(ToDP(packet.SerializeSelf()));
         }
 
-        public void SendSecure(IPacketSerializeable packet, bool allowSmallKey)
+        public void SendSecure(MobileDataPackage packet, bool allowSmallKey)
         {
             SendDataSecure(ToDP(packet.SerializeSelf()), allowSmallKey);
         }
