@@ -19,6 +19,7 @@ namespace Android.App
         internal ViewGroup container;
         internal string tag;
         internal FragmentManager childManager;
+        internal Dictionary<int, object> savedViewState;
 
         public Activity Activity { get; internal set; }
         public Android.Content.Context Context => Activity;
@@ -220,6 +221,7 @@ namespace Android.App
                     var view = f.OnCreateView(activity.LayoutInflater, container, null);
                     f.View = view;
                     if (view != null && container != null) container.AddView(view);
+                    RestoreViewState(f);
                     f.state = ViewCreated;
                     f.childManager?.DispatchState(ViewCreated);
                 }
@@ -253,6 +255,7 @@ namespace Android.App
                 if (f.state == ViewCreated && target < ViewCreated)
                 {
                     f.childManager?.DispatchState(Created);
+                    if (target == Created) SaveViewState(f);
                     f.OnDestroyView();
                     f.View?.Parent?.RemoveView(f.View);
                     f.View = null;
@@ -280,6 +283,33 @@ namespace Android.App
                 if (f.container == null) throw new ArgumentException("No view found for id " + ResourceTable.IdName(f.containerId) + " for fragment " + f.GetType().Name);
             }
             return f.container;
+        }
+
+        // As a phone keeps a fragment's views' state while it is on the back stack or detached:
+        // the text of its edit fields and the check of its boxes, by id.
+        static void SaveViewState(Fragment f)
+        {
+            if (f.View == null) return;
+            f.savedViewState = new Dictionary<int, object>();
+            void Save(View v)
+            {
+                if (v.Id > 0 && v is Android.Widget.CheckBox box) f.savedViewState[v.Id] = box.Checked;
+                else if (v.Id > 0 && v is Android.Widget.EditText edit) f.savedViewState[v.Id] = edit.Text;
+                if (v is ViewGroup g) foreach (var c in g.children) Save(c);
+            }
+            Save(f.View);
+        }
+
+        static void RestoreViewState(Fragment f)
+        {
+            if (f.View == null || f.savedViewState == null) return;
+            foreach (var p in f.savedViewState)
+                switch (f.View.FindViewTraversal(p.Key))
+                {
+                    case Android.Widget.CheckBox box: box.Checked = (bool)p.Value; break;
+                    case Android.Widget.EditText edit: edit.Text = (string)p.Value; break;
+                }
+            f.savedViewState = null;
         }
 
         internal void SaveState()

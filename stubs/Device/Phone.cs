@@ -254,7 +254,7 @@ namespace StandIn
                 foreach (var d in ActivityThread.Dialogs)
                 {
                     sb.AppendLine("dialog: " + d.title);
-                    if (d.message != null) sb.AppendLine("  message: " + d.message);
+                    if (d.message != null) sb.AppendLine("  message: " + string.Join("\n    ", d.message.TrimEnd().Split('\n').Select(l => l.TrimEnd('\r'))));
                     var entries = (d.items ?? new string[0]).Concat(d.buttons.Select(b => b.text)).ToList();
                     for (var i = 0; i < entries.Count; i++) sb.AppendLine($"  [{i}] {entries[i]}");
                 }
