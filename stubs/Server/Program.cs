@@ -1,6 +1,6 @@
 // Stand-in for the mobile web service and the socket server, run as a program (stubs/start.sh):
 // starts both on free loopback ports, writes the settings that point the app at them to the file
-// named by --env-file (shell export lines) and to standard output, and runs until standard input
+// named by --env-file (shell export lines), or else to standard output, and runs until standard input
 // ends or the process is stopped.
 using System;
 using System.IO;
@@ -29,8 +29,11 @@ namespace RALNELOR.Stubs.Server
                     File.WriteAllText(envFile + ".tmp", lines);
                     File.Move(envFile + ".tmp", envFile, true);
                 }
-                Console.Write(lines);
-                Console.Out.Flush();
+                else
+                {
+                    Console.Write(lines);
+                    Console.Out.Flush();
+                }
                 var done = new ManualResetEventSlim();
                 AppDomain.CurrentDomain.ProcessExit += (s, e) => done.Set();
                 Console.CancelKeyPress += (s, e) => { e.Cancel = true; done.Set(); };
