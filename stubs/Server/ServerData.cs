@@ -83,7 +83,7 @@ namespace RALNELOR.Stubs.Server
         public bool Rt;
         public List<WatchListRow> WatchLists = new List<WatchListRow>();
         /// <summary>Orders by account id, as the socket's PlaceOrder stored them.</summary>
-        public Dictionary<int, List<object>> Orders = new Dictionary<int, List<object>>();
+        public Dictionary<int, List<RALNELOR.Mobile.Massive.Order>> Orders = new Dictionary<int, List<RALNELOR.Mobile.Massive.Order>>();
     }
 
     public class ServerData

@@ -257,7 +257,7 @@ namespace RALNELOR.Stubs.Server
 
             void Reply(MobileDataPackage.PackageType main, MobileDataPackage.RequestType forRequest, bool success, string message, byte[] payload)
             {
-                var pb = new RequestResultPacket(main, forRequest, success, message, payload).SerializeSelf();
+                var pb = new RequestResultPacket { MainType = main, ForRequest = (byte)forRequest, Success = success, Message = message, PayloadBytes = payload ?? new byte[0] }.SerializeSelf();
                 SendSecure(new AtlasDP(pb.MainType, pb.SubType) { Data = pb.Bytes });
             }
 
@@ -325,7 +325,7 @@ namespace RALNELOR.Stubs.Server
                 var packet = new BrokerageAccountPacket();
                 foreach (var a in db.Accounts)
                     packet.Accounts.Add(new BrokerageAccount { ID = a.ID, Name = a.Name, isSimulated = a.Simulated });
-                Reply(rp.MainType, MobileDataPackage.RequestType.GetAccounts, true, "", packet.Serialize());
+                Reply(rp.MainType, MobileDataPackage.RequestType.GetAccounts, true, "", packet.SerializeSelf().Bytes);
             }
 
             void Orders(RequestPacket rp)
@@ -338,7 +338,7 @@ namespace RALNELOR.Stubs.Server
                 }
                 user.Orders.TryGetValue(filter.AccountID, out var orders);
                 Reply(rp.MainType, MobileDataPackage.RequestType.GetOrders, true, "",
-                    BrokerOrderSerialize.SerializeList(orders ?? new List<Order>(), filter.AccountID));
+                    BrokerOrderSerialize.SerializeList(filter, orders ?? new List<Order>()));
             }
 
             /// <summary>A known account and symbol and a positive quantity are stored with a new server order id and the status Submitted; anything else is refused with a message. The reply carries the order either way.</summary>
@@ -354,7 +354,7 @@ namespace RALNELOR.Stubs.Server
                     order.OrderID = db.NextOrderID();
                     order.ContactID = user.Cid;
                     order.Symbol = db.Symbols[order.BFCID].Symbol;
-                    order.Status = IOrder.StatusType.Submitted;
+                    order.Status = RALNELOR.Mobile.Interfaces.IOrder.StatusType.Submitted;
                     order.LastStatusDate = DateTime.Now;
                     if (!user.Orders.TryGetValue(order.AccountID, out var list))
                         user.Orders[order.AccountID] = list = new List<Order>();

@@ -2,7 +2,6 @@
 // 127.0.0.1, in-process (tests) or from Program (stubs/start.sh).
 using System;
 using System.Collections.Generic;
-using System.Security.Cryptography;
 
 namespace RALNELOR.Stubs.Server
 {
@@ -10,18 +9,20 @@ namespace RALNELOR.Stubs.Server
     {
         readonly ServerData db;
         readonly WebService web;
+        readonly SocketServer socket;
 
         /// <summary>The web root, e.g. http://127.0.0.1:PORT/ (what RALNELOR_APP_URL carries).</summary>
         public string AppUrl => web.Url;
         public string SocketHost => "127.0.0.1";
-        public int SocketPort { get; private set; }
-        /// <summary>The socket server's RSA public key XML (3072-bit; what RALNELOR_SOCKET_KEY carries).</summary>
-        public string PublicKeyXml { get; private set; }
+        public int SocketPort => socket.Port;
+        /// <summary>The socket server's RSA public key XML (3072-bit, made at start; what RALNELOR_SOCKET_KEY carries).</summary>
+        public string PublicKeyXml => socket.PublicKeyXml;
 
         StandInServer(string dataFolder)
         {
             db = new ServerData(dataFolder ?? ServerData.DefaultFolder());
             web = new WebService(db);
+            socket = new SocketServer(db);
         }
 
         /// <summary>Starts the web service and the socket server on free loopback ports.</summary>
@@ -29,14 +30,14 @@ namespace RALNELOR.Stubs.Server
         {
             var s = new StandInServer(dataFolder);
             s.web.Start();
-            using (var rsa = new RSACryptoServiceProvider(3072))
-                s.PublicKeyXml = rsa.ToXmlString(false);
+            s.socket.Start();
             return s;
         }
 
         public void Stop()
         {
             web.Stop();
+            socket.Stop();
         }
 
         public void Dispose()
