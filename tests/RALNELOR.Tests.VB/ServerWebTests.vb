@@ -1,3 +1,4 @@
+Imports RALNELOR.Mobile.Interfaces
 Imports RALNELOR.Mobile.Legacy
 Imports RALNELOR.Stubs.Server
 
@@ -67,8 +68,12 @@ Public Class ServerWebTests
     <Fact>
     Public Async Function EmailExistsAnswersCidZeroWhenTaken() As Task
         Dim email = Await SignedIn()
-        Assert.Equal(0, (Await users.EmailExists(email, app)).cid)
-        Assert.True((Await users.EmailExists("free" & email, app)).cid > 0)
+        Dim taken = Await users.EmailExists(email, app)
+        Assert.Equal(0, taken.cid)
+        Assert.Equal(MobileAuth.SteppedLoginState_Enum.NeedAuthenticate, taken.LoginState)
+        Dim free = Await users.EmailExists("free" & email, app)
+        Assert.True(free.cid > 0)
+        Assert.Equal(MobileAuth.SteppedLoginState_Enum.Signup, free.LoginState)
     End Function
 
     <Fact>
