@@ -245,7 +245,9 @@ namespace Android.Widget
     {
         protected AbsListView(Context context, IAttributeSet attrs) : base(context, attrs) { }
 
+#pragma warning disable CS0067 // no command scrolls: the device shows every row
         public event EventHandler<ScrollStateChangedEventArgs> ScrollStateChanged;
+#pragma warning restore CS0067
 
         public class ScrollStateChangedEventArgs : EventArgs
         {
