@@ -245,9 +245,14 @@ namespace Android.Widget
     {
         protected AbsListView(Context context, IAttributeSet attrs) : base(context, attrs) { }
 
-#pragma warning disable CS0067 // no command scrolls: the device shows every row
         public event EventHandler<ScrollStateChangedEventArgs> ScrollStateChanged;
-#pragma warning restore CS0067
+
+        // The device's scroll to the end: a touch scroll, then the list comes to rest.
+        internal void Scroll()
+        {
+            ScrollStateChanged?.Invoke(this, new ScrollStateChangedEventArgs(this, ScrollState.TouchScroll));
+            ScrollStateChanged?.Invoke(this, new ScrollStateChangedEventArgs(this, ScrollState.Idle));
+        }
 
         public class ScrollStateChangedEventArgs : EventArgs
         {

@@ -113,6 +113,10 @@ namespace StandIn
                 case "item":
                     TapRow(Find<ListView>(top, Arg(0)), Arg(1));
                     break;
+                case "scroll":
+                    var scrolled = Find<AbsListView>(top, Arg(0));
+                    Act(scrolled.Scroll);
+                    break;
                 case "long":
                     var list = Find<ListView>(top, Arg(0));
                     var n = Index(Arg(1), list.Count);
