@@ -226,8 +226,8 @@ namespace Android.App
         internal static readonly List<Activity> Stack = new List<Activity>();
         internal static readonly List<Dialog> Dialogs = new List<Dialog>();
         internal static readonly List<string> Toasts = new List<string>();
-        internal static readonly List<string> Registrations = new List<string>();
         static HttpWatch http;
+        static readonly object logLock = new object();
 
         internal static void Start(Assembly app, string dataDir)
         {
@@ -258,7 +258,7 @@ namespace Android.App
 
         internal static void Log(string line)
         {
-            lock (Registrations)
+            lock (logLock)
                 File.AppendAllText(Path.Combine(DataDir, "device.log"), DateTime.Now.ToString("HH:mm:ss.fff ") + line + Environment.NewLine);
         }
 

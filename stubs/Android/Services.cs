@@ -49,12 +49,7 @@ namespace WindowsAzure.Messaging
 
         public Registration Register(string pnsHandle, params string[] tags)
         {
-            string id;
-            lock (ActivityThread.Registrations)
-            {
-                id = "registration-" + (ActivityThread.Registrations.Count + 1);
-                ActivityThread.Registrations.Add(id + " hub " + path + " token " + pnsHandle + " tags " + string.Join(",", tags));
-            }
+            var id = Guid.NewGuid().ToString("N");
             ActivityThread.Log("I/NotificationHub: " + id + " hub " + path + " token " + pnsHandle + " tags " + string.Join(",", tags));
             return new Registration(id);
         }
