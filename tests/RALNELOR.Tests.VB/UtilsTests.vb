@@ -3,6 +3,9 @@ Imports RALNELOR.Utils.Cache.Cache
 Imports RALNELOR.Utils.DataTypes
 Imports RALNELOR.Utils.DataTypes.Extensions
 
+' Tests that set the app's settings or UserAuth.Current must not run beside each other.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class Person
     Public Property Name As String
     Public Property Age As Integer

@@ -41,7 +41,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 				var txtEmail = FindViewById<TextView>(Resource.Id.txtRegisterNickname);
 				var txtPass1 = FindViewById<TextView>(Resource.Id.txtRegisterPass2);
 				var cbxTerms = FindViewById<CheckBox>(Resource.Id.cbxTerms);
-				MobileAuth auth = await this.svc.Create(string.Empty, UserAuth.Current.PendingEmail, txtEmail.Text, txtPass1.Text, cbxTerms.Checked, app);
+				MobileAuth auth = await this.svc.Create(txtEmail.Text, UserAuth.Current.PendingEmail, txtPass1.Text, txtPass1.Text, cbxTerms.Checked, app);
 
 				if (loginOk(auth))
 					await this.handleSignIn(auth);
