@@ -475,9 +475,11 @@ namespace RALNELOR.Mobile.TC2000.Droid
             {
                 ListID = wl.WatchlistID,
                 Name = wl.ListName,
-                mode = swl.Mode.ToString(),
+                // The server knows the modes List, WatchList, Scan and Index.
+                mode = swl.Mode == WatchListViewState.ListModeEnum.Scan ? "Scan"
+                    : swl.Mode == WatchListViewState.ListModeEnum.WatchList || swl.Mode == WatchListViewState.ListModeEnum.PersonaListWL ? "WatchList" : "List",
                 sort = "percent",
-                dir = "dec",
+                dir = "desc",
                 page = 1
             };
 
@@ -816,7 +818,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             {
                 ListID = "MARKETINDEX",
                 Name = "Market Index",
-                dir = "dec",
+                dir = "desc",
                 sort = "percent",
                 page = 1,
                 mode = "Index"

@@ -20,6 +20,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
     {
         protected WatchListViewAdapter adapter;
         protected ListData ActiveList;
+        // The rows the context menu acts on; a screen with another adapter returns its own.
+        protected virtual BaseAdapter<SymbolDataJsonReturn> Rows => adapter;
 
         public override void OnCreateContextMenu(IContextMenu menu, View v, IContextMenuContextMenuInfo menuInfo)
         {
@@ -40,7 +42,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 
                 // With no adapter or no symbol, the menu is still shown, just without a header
                 // title.
-                var sym = this.adapter?[info.Position].Sym;
+                var sym = this.Rows?[info.Position].Sym;
                 if(null == sym)
                 {
                     return;
@@ -62,7 +64,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             switch (item.ItemId)
             {
                 case Resource.Id.addtolist:
-                    var d = new AddSymbolToWatchlistDialog(adapter[info.Position], this.RootActivity());
+                    var d = new AddSymbolToWatchlistDialog(Rows[info.Position], this.RootActivity());
                     d.show();
                     return true;
                 case Resource.Id.removefromlist:

@@ -40,8 +40,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
             View view = convertView; // re-use an existing view, if one is available
             if (view == null) // otherwise create a new one
                 view = context.LayoutInflater.Inflate(Resource.Layout.symbol_search_item, parent, false);
-            view.FindViewById<TextView>(Resource.Id.exchange).Text = item.Sym;
-            view.FindViewById<TextView>(Resource.Id.sym).Text = item.nme;
+            view.FindViewById<TextView>(Resource.Id.exchange).Text = item.nme;
+            view.FindViewById<TextView>(Resource.Id.sym).Text = item.Sym;
             return view;
         }
 

@@ -36,6 +36,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		ListData AddToList;
 		SearchTargetEnum searchTarget = SearchTargetEnum.Chart;
 		SymbolSearchAdapter searchAdapter;
+		protected override BaseAdapter<SymbolDataJsonReturn> Rows => searchAdapter;
 		CancellationTokenSource cts;
 		CancellationToken cancelToken;
 
@@ -172,7 +173,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			return svc.GetSearchURL(searchText.Text);
 		}
 
-		void Clicked(object sender, AdapterView.ItemClickEventArgs e)
+		async void Clicked(object sender, AdapterView.ItemClickEventArgs e)
 		{
 			try
 			{
@@ -191,7 +192,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 						// adding the symbol then fails.
 						this.RootActivity().Toast("Added " + sym.Sym + " to " + AddToList.Name);
 						var listSvc = DIService.current.Resolve<ListService>();
-						listSvc.AddSymbolToWL(AddToList.ListID, sym.i.ToString(), this.RootActivity().netWorkOffline);
+						await listSvc.AddSymbolToWL(AddToList.ListID, sym.i.ToString(), this.RootActivity().netWorkOffline);
 
 						var showWl = new ShowWatchList(AddToList.ListID, AddToList.Name, WatchListViewState.ListModeEnum.PersonaListWL);
 						this.Publish(showWl);

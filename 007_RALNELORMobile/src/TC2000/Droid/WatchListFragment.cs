@@ -426,13 +426,15 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		void startBGTask()
 		{
 			_cancelSource = new CancellationTokenSource();
+			// A local, so this loop stops on its own source even after a later start replaces it.
+			var cancelSource = _cancelSource;
 			// StartNew with an async lambda returns as soon as the first await is hit, so _bgTask
 			// completes early rather than tracking the loop.
 			_bgTask = Task.Factory.StartNew(async () =>
 			{
 				// Each start makes a new token source; the loop sees cancellation only after its
 				// current 5-second delay ends.
-				while (!_cancelSource.IsCancellationRequested)
+				while (!cancelSource.IsCancellationRequested)
 				{
 					await Task.Delay(5000);
 
