@@ -2,7 +2,7 @@
 // thread that runs posted work in order, whose SynchronizationContext brings awaits back to it.
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
+using System.Diagnostics.Tracing;
 using System.Runtime.ExceptionServices;
 using System.Threading;
 
@@ -47,8 +47,16 @@ namespace Android.OS
         readonly Queue<Action> queue = new Queue<Action>();
         readonly Thread thread;
         bool running = true, busy, dirty;
-        int operations;
+        int operations, background;
         long lastWork = Environment.TickCount64;
+        // Flows from the UI thread into the work it starts, so thread-pool threads running that work
+        // (a search's StartNew, a continuation parsing a reply) are counted in background.
+        static readonly AsyncLocal<Looper> uiWork = new AsyncLocal<Looper>(e =>
+        {
+            if (!e.ThreadContextChanged || !Thread.CurrentThread.IsThreadPoolThread) return;
+            if (e.PreviousValue != null) { Interlocked.Decrement(ref e.PreviousValue.background); e.PreviousValue.Touch(); }
+            if (e.CurrentValue != null) Interlocked.Increment(ref e.CurrentValue.background);
+        });
         internal Action Traversal;
         internal readonly List<string> Crashes = new List<string>();
 
@@ -76,6 +84,7 @@ namespace Android.OS
         void Loop()
         {
             SetSynchronizationContext(this);
+            uiWork.Value = this;
             while (true)
             {
                 Action next;
@@ -131,8 +140,9 @@ namespace Android.OS
             return result;
         }
 
-        // Returns once no UI work is queued or running, no HTTP call is out, and the UI has been
-        // quiet a short while (longer while an async void method is still awaiting).
+        // Returns once no UI work is queued or running, no HTTP call is out, no work the UI started
+        // runs on the thread pool, and the UI has been quiet a short while (longer while an async
+        // void method is still awaiting).
         internal void Settle(int maxMs = 20000)
         {
             var start = Environment.TickCount64;
@@ -140,7 +150,7 @@ namespace Android.OS
             {
                 while (running && Environment.TickCount64 - start < maxMs)
                 {
-                    if (queue.Count == 0 && !busy && !dirty && HttpWatch.InFlight <= 0)
+                    if (queue.Count == 0 && !busy && !dirty && HttpWatch.InFlight <= 0 && Volatile.Read(ref background) <= 0 && ThreadPool.PendingWorkItemCount == 0)
                     {
                         var quiet = Environment.TickCount64 - Interlocked.Read(ref lastWork);
                         if ((Volatile.Read(ref operations) == 0 && quiet >= 100) || quiet >= 600) return;
@@ -162,38 +172,30 @@ namespace Android.OS
         public override SynchronizationContext CreateCopy() => this;
     }
 
-    // Counts the HTTP requests in flight in this process, from HttpClient's diagnostic events.
-    internal sealed class HttpWatch : IObserver<DiagnosticListener>, IObserver<KeyValuePair<string, object>>, IDisposable
+    // Counts the HTTP requests in flight in this process, from HttpClient's events: RequestStart comes
+    // on the calling thread, RequestStop once the reply (its content too, unless only the headers
+    // were asked for) is in or the request failed.
+    internal sealed class HttpWatch : EventListener
     {
         internal static int InFlight;
         readonly Looper looper;
-        readonly List<IDisposable> subscriptions = new List<IDisposable>();
 
         internal HttpWatch(Looper looper)
         {
             this.looper = looper;
-            subscriptions.Add(DiagnosticListener.AllListeners.Subscribe(this));
         }
 
-        public void OnNext(DiagnosticListener listener)
+        protected override void OnEventSourceCreated(EventSource source)
         {
-            if (listener.Name == "HttpHandlerDiagnosticListener")
-                lock (subscriptions) subscriptions.Add(listener.Subscribe(this, name => name == "System.Net.Http.Request" || name == "System.Net.Http.Response"));
+            if (source.Name == "System.Net.Http") EnableEvents(source, EventLevel.Informational);
         }
 
-        public void OnNext(KeyValuePair<string, object> e)
+        protected override void OnEventWritten(EventWrittenEventArgs e)
         {
-            if (e.Key == "System.Net.Http.Request") Interlocked.Increment(ref InFlight);
-            else if (e.Key == "System.Net.Http.Response") Interlocked.Decrement(ref InFlight);
-            looper.Touch();
-        }
-
-        public void OnCompleted() { }
-        public void OnError(Exception error) { }
-
-        public void Dispose()
-        {
-            lock (subscriptions) foreach (var s in subscriptions) s.Dispose();
+            if (e.EventName == "RequestStart") Interlocked.Increment(ref InFlight);
+            else if (e.EventName == "RequestStop") { if (Interlocked.Decrement(ref InFlight) < 0) Interlocked.Increment(ref InFlight); }
+            else return;
+            looper?.Touch();
         }
     }
 }

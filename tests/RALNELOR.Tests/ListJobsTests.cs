@@ -1,0 +1,156 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Net.Http;
+using System.Threading;
+
+namespace RALNELOR.Tests
+{
+    // The jobs of the watchlists, system lists, market indexes, Forex, the list screen, adding and
+    // removing symbols and the symbol search, run on the stand-in device against the server stand-in.
+    [Collection("Device")]
+    public class ListJobsTests
+    {
+        [Fact]
+        public void My_watchlists_lists_the_users_watchlists_and_opens_one()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            Assert.Contains("[0] My Watchlist", s.Run("drawer 0"));
+            var screen = s.Run("item mainList 0");
+            Assert.Contains("title: My Watchlist", screen);
+            Assert.Contains("\"Add to Watchlist\"", screen);
+            Assert.Contains("wsList ListView 0 rows", screen);
+        }
+
+        [Fact]
+        public void System_lists_lists_the_lists_under_2_and_opens_one()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            Assert.Contains("[2] Technology", s.Run("drawer 2"));
+            var screen = s.Run("item mainList 0");
+            Assert.Contains("title: Dow Jones Industrials", screen);
+            Assert.Contains("wsList ListView 20 rows", screen);
+            Assert.Contains("[0] NVDA | 138.25 | +2.56%", screen);
+        }
+
+        [Fact]
+        public void Market_indexes_shows_the_indexes()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            var screen = s.Run("drawer 3");
+            Assert.Contains("wsList ListView 5 rows", screen);
+            Assert.Contains("[0] RUT | 2,406.70 | +0.60%", screen);
+        }
+
+        [Fact]
+        public void Forex_shows_list_889()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            var screen = s.Run("drawer 4");
+            Assert.Contains("title: Forex", screen);
+            Assert.Contains("wsList ListView 6 rows", screen);
+            Assert.Contains("[0] USDJPY | 154.32 | +0.34%", screen);
+        }
+
+        [Fact]
+        public void List_screen_sorts_reverses_pages_filters_by_a_scan_and_opens_the_chart()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            var screen = s.Run("drawer 2", "item mainList 0");
+            Assert.Contains("colChange TextView \"Change\" icon btn_list_column_arrow_sort_descend", screen);
+            screen = s.Run("tap colChange");
+            Assert.Contains("colChange TextView \"Change\" icon btn_list_column_arrow_sort_ascend", screen);
+            Assert.Contains("[0] BA | 172.45 | -1.63%", screen);
+            Assert.Contains("[0] AAPL |", s.Run("tap colSymbol"));
+            Assert.Contains("[0] WMT |", s.Run("tap colSymbol"));
+            Assert.Contains("[0] VZ | 41.85", s.Run("tap colPrice"));
+            Assert.Contains("wsList ListView 30 rows", s.Run("scroll wsList"));
+            Assert.Contains("title: Select Condition to Scan", s.Run("menu Scan"));
+            screen = s.Run("item mainList 1", "tap refreshButton");
+            Assert.Contains("filterSelect TextView \"Scan Down today", screen);
+            Assert.Contains("wsList ListView 12 rows", screen);
+            Assert.Contains("wsList ListView 20 rows", s.Run("menu Scan"));
+            Assert.Contains("wsList ListView 12 rows", s.Run("menu Scan"));
+            screen = s.Run("tap filterSelect", "item mainList 0", "item wsList 2");
+            Assert.Contains("picturechartviewpager ViewPager page 2 of 18", screen);
+        }
+
+        [Fact]
+        public void Symbols_are_added_through_search_and_the_dialog_and_removed_by_long_press()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            s.Run("drawer 0", "item mainList 0", "menu Add to Watchlist", "type SearchFragmentText MSFT");
+            var screen = s.Run("item SearchList 0");
+            Assert.Contains("toast: Added MSFT to My Watchlist", screen);
+            Assert.Contains("[0] MSFT | 415.20 | +0.81%", screen);
+            Assert.Contains("\"Add to Watchlist\"", screen);
+            screen = s.Run("menu Add to Watchlist", "type SearchFragmentText AAPL", "item SearchList 0", "long wsList 0");
+            Assert.Contains("removefromlist \"Remove from list\"", screen);
+            screen = s.Run("menu removefromlist");
+            Assert.Contains("toast: Symbol MSFT removed", screen);
+            Assert.Contains("wsList ListView 1 rows", screen);
+            Assert.Contains("dialog: Add AAPL to", s.Run("long wsList 0", "menu addtolist"));
+            Assert.Contains("toast: Added AAPL to My Watchlist", s.Run("dialog 0"));
+            screen = s.Run("drawer 0", "item mainList 0");
+            Assert.Contains("wsList ListView 1 rows", screen);
+            Assert.Contains("[0] AAPL |", screen);
+        }
+
+        [Fact]
+        public void Search_lists_matches_opens_the_chart_and_adds_to_a_list()
+        {
+            using var s = new AppSession();
+            s.SignUp();
+            var screen = s.Run("drawer 5", "type SearchFragmentText micro");
+            Assert.Contains("[1] Microsoft Corp | MSFT", screen);
+            Assert.Contains("dialog: Add MSFT to", s.Run("long SearchList 1", "menu addtolist"));
+            Assert.Contains("toast: Added MSFT to My Watchlist", s.Run("dialog 0"));
+            screen = s.Run("item SearchList 1");
+            Assert.Contains("subtitle: MSFT", screen);
+            Assert.Contains("chartprice TextView \"$415.20\"", screen);
+        }
+
+        [Fact]
+        public void Visible_rows_refresh_every_5_s_by_one_loop_after_a_pause_and_resume()
+        {
+            using var s = new AppSession();
+            using var requests = new SymbolDataRequests();
+            s.SignUp();
+            var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "wait 6000");
+            Interlocked.Exchange(ref requests.Count, 0);
+            var after = s.Run("wait 5000");
+            Assert.Equal(1, requests.Count);
+            Assert.NotEqual(before.Split("rtDate")[1], after.Split("rtDate")[1]);
+        }
+
+        /// <summary>Counts the HTTP requests this process sends for the symbol data (the visible rows' prices).</summary>
+        sealed class SymbolDataRequests : IObserver<DiagnosticListener>, IObserver<KeyValuePair<string, object>>, IDisposable
+        {
+            public int Count;
+            readonly List<IDisposable> subscriptions = new List<IDisposable>();
+
+            public SymbolDataRequests() => subscriptions.Add(DiagnosticListener.AllListeners.Subscribe(this));
+
+            public void OnNext(DiagnosticListener l)
+            {
+                if (l.Name == "HttpHandlerDiagnosticListener") lock (subscriptions) subscriptions.Add(l.Subscribe(this, n => n == "System.Net.Http.Request"));
+            }
+
+            public void OnNext(KeyValuePair<string, object> e)
+            {
+                var request = e.Value.GetType().GetProperty("Request").GetValue(e.Value) as HttpRequestMessage;
+                if (request.RequestUri.Query.Contains("service=SYMBOLDATA")) Interlocked.Increment(ref Count);
+            }
+
+            public void OnCompleted() { }
+            public void OnError(Exception error) { }
+            public void Dispose() { lock (subscriptions) subscriptions.ForEach(x => x.Dispose()); }
+        }
+    }
+}
