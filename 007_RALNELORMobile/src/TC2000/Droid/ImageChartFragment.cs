@@ -157,10 +157,10 @@ namespace RALNELOR.Mobile.TC2000.Droid
 				}
 				else
 				{
-					root.Subscribe<RootActivity>((dat) =>
+					this.Subscribe<RootActivity>((dat) =>
 					{
 						OnRootReady(root);
-						root.Unsubscribe<RootActivity>();
+						this.Unsubscribe<RootActivity>();
 					});
 
 				}

@@ -321,7 +321,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
         protected void setupToolbar()
         {
             // Intervals
-            var intervalSpinner = FindViewById<Spinner>(Resource.Id.interval);
+            var intervalSpinner = FindViewById<Spinner>(Resource.Id.tf);
             var intervalAdapter = ArrayAdapter.CreateFromResource(this, Resource.Array.intervals_chart_array, Android.Resource.Layout.SimpleSpinnerItem);
             intervalAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
             intervalSpinner.Adapter = intervalAdapter;
@@ -329,7 +329,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             // last chart settings whenever the activity comes back.
             intervalSpinner.SetSelection(AppStorage.ActiveChart.indexForCurrentTimeFrame());
 
-            var templateSpinner = FindViewById<Spinner>(Resource.Id.templates);
+            var templateSpinner = FindViewById<Spinner>(Resource.Id.template);
             var templateAdapter = new Adapters.ChartTemplateAdapter(this);
 
             templateSpinner.Adapter = templateAdapter;

@@ -275,9 +275,6 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			// aapt resource value: 0x7F05003A
 			public const int imgImage = 2131034170;
 			
-			// aapt resource value: 0x7F05003B
-			public const int interval = 2131034171;
-			
 			// aapt resource value: 0x7F05003C
 			public const int itemName = 2131034172;
 			
@@ -382,9 +379,6 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			
 			// aapt resource value: 0x7F05005D
 			public const int template = 2131034205;
-			
-			// aapt resource value: 0x7F05005E
-			public const int templates = 2131034206;
 			
 			// aapt resource value: 0x7F05005F
 			public const int text1 = 2131034207;
