@@ -1,5 +1,6 @@
 // Stands in for Android.Graphics: colours, typefaces, drawables by resource id, and bitmaps that
-// know only their size (BitmapFactory reads it from a PNG's header; nothing is drawn).
+// know only their size and a PNG's text comment (BitmapFactory reads them from the PNG's chunks;
+// nothing is drawn).
 using System;
 using Android.Content.Res;
 
@@ -32,6 +33,7 @@ namespace Android.Graphics
 
         public int Width { get; internal set; }
         public int Height { get; internal set; }
+        internal string comment;
         public bool IsRecycled { get; private set; }
         public int AllocationByteCount => allocation;
         public Config GetConfig() => Config.Argb8888;
@@ -72,12 +74,17 @@ namespace Android.Graphics
             opts.OutWidth = BigEndian(offset + 16) / sample;
             opts.OutHeight = BigEndian(offset + 20) / sample;
             if (opts.InJustDecodeBounds) return null;
+            string comment = null;
+            for (int at = offset + 8; at + 8 <= offset + length; at += 12 + BigEndian(at))
+                if (System.Text.Encoding.ASCII.GetString(data, at + 4, 4) == "tEXt")
+                    comment = System.Text.Encoding.ASCII.GetString(data, at + 8, BigEndian(at)).Split('\0')[1];
             var reuse = opts.InBitmap;
-            if (reuse == null) return new Bitmap(opts.OutWidth, opts.OutHeight);
+            if (reuse == null) return new Bitmap(opts.OutWidth, opts.OutHeight) { comment = comment };
             if (reuse.IsRecycled || reuse.AllocationByteCount < opts.OutWidth * opts.OutHeight * 4)
                 throw new ArgumentException("Problem decoding into existing bitmap");
             reuse.Width = opts.OutWidth;
             reuse.Height = opts.OutHeight;
+            reuse.comment = comment;
             return reuse;
         }
     }

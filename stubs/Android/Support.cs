@@ -255,9 +255,12 @@ namespace Android.Support.V4.View
             else SetCurrentItem(n, true);
         }
 
+        // At its first layout a phone's pager reports a settled scroll on the current page.
         internal void Layout()
         {
-            if (!populated && adapter != null) Populate();
+            if (populated || adapter == null) return;
+            Populate();
+            PageScrolled?.Invoke(this, new PageScrolledEventArgs(current, 0, 0));
         }
 
         void Populate()

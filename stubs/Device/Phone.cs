@@ -306,7 +306,7 @@ namespace StandIn
                     if (text.rightDrawable != 0) parts.Add("icon " + ResourceTable.IdName(text.rightDrawable));
                     break;
                 case ImageView image:
-                    if (image.bitmap != null) parts.Add($"bitmap {image.bitmap.Width}x{image.bitmap.Height}");
+                    if (image.bitmap != null) parts.Add($"bitmap {image.bitmap.Width}x{image.bitmap.Height}" + (image.bitmap.comment != null ? $" ({image.bitmap.comment})" : ""));
                     else if (image.image != 0) parts.Add("image " + (ResourceTable.IdName(image.image) ?? image.image.ToString()));
                     break;
                 case Spinner spinner:

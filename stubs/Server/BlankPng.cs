@@ -1,5 +1,5 @@
 // Stand-in for the mobile web service's chart renderer: a chart image is a blank (white) PNG of the
-// width and height asked for.
+// width and height asked for, its text comment naming the chart it stands for.
 using System;
 using System.IO;
 using System.IO.Compression;
@@ -23,7 +23,7 @@ namespace RALNELOR.Stubs.Server
             return t;
         }
 
-        public static byte[] Make(int width, int height)
+        public static byte[] Make(int width, int height, string comment = null)
         {
             using (var ms = new MemoryStream())
             {
@@ -34,6 +34,7 @@ namespace RALNELOR.Stubs.Server
                 ihdr[8] = 8; // bit depth
                 ihdr[9] = 0; // grayscale
                 Chunk(ms, "IHDR", ihdr);
+                if (comment != null) Chunk(ms, "tEXt", Encoding.ASCII.GetBytes("Comment\0" + comment));
                 using (var raw = new MemoryStream())
                 {
                     using (var z = new ZLibStream(raw, CompressionLevel.Optimal, true))
