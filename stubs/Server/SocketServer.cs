@@ -341,7 +341,7 @@ namespace RALNELOR.Stubs.Server
                     BrokerOrderSerialize.SerializeList(filter, orders ?? new List<Order>()));
             }
 
-            /// <summary>A known account and symbol and a positive quantity are stored with a new server order id and the status Submitted; anything else is refused with a message. The reply carries the order either way.</summary>
+            /// <summary>A known account and symbol and a positive quantity (and a limit order's positive limit price) are stored with a new server order id and the status Submitted; anything else is refused with a message. The reply carries the order either way.</summary>
             void PlaceOrder(RequestPacket rp)
             {
                 var order = BrokerOrderSerialize.Deserialize(rp.Data);
@@ -349,6 +349,7 @@ namespace RALNELOR.Stubs.Server
                 if (db.Account(order.AccountID) == null) refusal = "Unknown account.";
                 else if (!db.Symbols.ContainsKey(order.BFCID)) refusal = "Unknown symbol.";
                 else if (order.Quantity <= 0) refusal = "The quantity must be positive.";
+                else if (order.OrdrType == RALNELOR.Mobile.Interfaces.IOrder.OrderTypeEnum.Limit && order.LimitPrice <= 0) refusal = "A limit order needs a limit price.";
                 if (refusal == null)
                 {
                     order.OrderID = db.NextOrderID();

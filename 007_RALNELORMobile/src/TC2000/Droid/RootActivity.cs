@@ -112,6 +112,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 drawerItems.Add(new DrawerItem(Resource.Drawable.ic_search, "Search", DrawerItem.DrawerType.Search));
                 drawerItems.Add(new DrawerItem(Resource.Drawable.ic_pencil, "Sign Out", DrawerItem.DrawerType.SignOut));
                 drawerItems.Add(new DrawerItem(Resource.Drawable.ic_about, "About", DrawerItem.DrawerType.About));
+                drawerItems.Add(new DrawerItem(Resource.Drawable.plus, "Trade", DrawerItem.DrawerType.Trade));
+                drawerItems.Add(new DrawerItem(Resource.Drawable.ic_action_view_as_list, "Orders", DrawerItem.DrawerType.Orders));
+                drawerItems.Add(new DrawerItem(Resource.Mipmap.icon_list_filter, "EasyScans", DrawerItem.DrawerType.EasyScan));
 
                 var adpt = new RALNELOR.Mobile.TC2000.Droid.Adapters.DrawerItemCustomAdapter(this, Resource.Layout.listview_item_row, drawerItems.ToArray());
 
@@ -155,6 +158,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                     }
 
                 }
+                ConnectSocket();
 
                 SupportActionBar.SetDisplayHomeAsUpEnabled(true);
                 
@@ -249,6 +253,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
         void socketConnected()
         {
+            ClientPacketHandler.Broker.UpdateAccounts();
         }
 
         protected override void OnSaveInstanceState(Bundle outState)

@@ -153,7 +153,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             // read from a list.
             NameIDPair item = ObjectTypeHelper.Cast<NameIDPair>(adapter.GetItem(e.Position));
 
-            ShowWatchList cmd = new ShowWatchList(item.i, item.n, WatchListViewState.ListModeEnum.Brokerage);
+            ShowWatchList cmd = new ShowWatchList(item.i, item.n, WatchListViewState.ListModeEnum.Portfolio);
 
             this.Publish(cmd);
         }
@@ -165,7 +165,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
                 this.RootActivity().showProgress();
                 switch (_mode)
                 {
-                    case WatchListViewState.ListModeEnum.Brokerage:
+                    case WatchListViewState.ListModeEnum.Portfolio:
                         var userService = DIService.Resolve<UserService>();
                         var accounts = await userService.BrokerageAccounts();
                         // Accounts are split by isSimulated: live ones first under one header,

@@ -212,7 +212,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
                 {
                     // Closes the ticket only after a successful placement; a failure leaves the
                     // form to edit.
-                    Activity.OnBackPressed();
+                    Activity.RunOnUiThread(Activity.OnBackPressed);
                 }
             }
         }
@@ -227,6 +227,8 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             order.Quantity = Convert.ToDecimal((_Qty).Text);
             order.AccountID = Convert.ToInt32(accounts[_Account.SelectedItemPosition].i);
             order.OrdrType = OrderTypeForIndex(_orderType.SelectedItemPosition);
+            if (order.OrdrType == IOrder.OrderTypeEnum.Limit)
+                order.LimitPrice = Convert.ToDecimal(_Limit.Text);
             order.TimeInForce = TIFForIndex(_TIF.SelectedItemPosition);
             // Position 0 of the side list is buy; any other position is sell.
             order.Side = _Side.SelectedItemPosition == 0 ? IOrder.OrderSide.Buy : IOrder.OrderSide.Sell;
