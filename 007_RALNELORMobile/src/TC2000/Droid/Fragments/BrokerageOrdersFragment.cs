@@ -213,7 +213,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             if (this.accountID == accountID)
             {
                 var orders = ClientPacketHandler.Broker.OrdersForAccount(accountID);
-                setData(orders);
+                Activity.RunOnUiThread(() => setData(orders));
             }
         }
 
