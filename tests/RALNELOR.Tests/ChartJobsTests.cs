@@ -7,7 +7,7 @@ namespace RALNELOR.Tests
         const string Search = "drawer 5", Dow = "drawer 2";
 
         [Fact]
-        public void A_list_row_opens_the_chart_at_that_row_and_search_opens_one_symbol()
+        public void A_list_row_search_and_a_position_open_the_chart_pager()
         {
             using var s = new AppSession();
             s.SignUp();
@@ -18,6 +18,10 @@ namespace RALNELOR.Tests
             screen = s.Run(Search, "type SearchFragmentText MSFT", "item SearchList 0");
             Assert.Contains("title: Microsoft Corp", screen);
             Assert.Contains("picturechartviewpager ViewPager page 0 of 1", screen);
+
+            screen = s.Run("drawer 1", "item mainList 1", "item PortfolioList 1");
+            Assert.Contains("picturechartviewpager ViewPager page 1 of 2", screen);
+            Assert.Contains("subtitle: KO", screen);
         }
 
         [Fact]
