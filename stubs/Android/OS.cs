@@ -140,9 +140,9 @@ namespace Android.OS
             return result;
         }
 
-        // Returns once no UI work is queued or running, no HTTP call is out, no work the UI started
-        // runs on the thread pool, and the UI has been quiet a short while (longer while an async
-        // void method is still awaiting).
+        // Returns once no UI work is queued or running, no thread-pool work waits to start or runs
+        // for the UI, no HTTP call is out, and the UI has been quiet a short while (longer while an
+        // async void method is still awaiting).
         internal void Settle(int maxMs = 20000)
         {
             var start = Environment.TickCount64;
