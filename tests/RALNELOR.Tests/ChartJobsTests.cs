@@ -4,14 +4,14 @@ namespace RALNELOR.Tests
     [Collection("Device")]
     public class ChartJobsTests
     {
-        const string Search = "drawer 5", Dow = "drawer 2";
+        const string Search = "drawer 5", Indexes = "drawer 3";
 
         [Fact]
         public void A_list_row_search_and_a_position_open_the_chart_pager()
         {
             using var s = new AppSession();
             s.SignUp();
-            var screen = s.Run(Dow, "item mainList 0", "item wsList 1");
+            var screen = s.Run(Indexes, "item wsList 1");
             Assert.Contains("picturechartviewpager ViewPager page 1 of 5", screen);
             Assert.Contains("subtitle: COMPQX", screen);
 
@@ -42,7 +42,7 @@ namespace RALNELOR.Tests
         {
             using var s = new AppSession();
             s.SignUp();
-            Assert.Contains("toast: Start of List", s.Run(Dow, "item mainList 0", "item wsList 0", "page picturechartviewpager 0"));
+            Assert.Contains("toast: Start of List", s.Run(Indexes, "item wsList 0", "page picturechartviewpager 0"));
             var screen = s.Run("page picturechartviewpager 2");
             Assert.Contains("subtitle: DJ-30", screen);
             Assert.Contains("chartprice TextView \"$43,870.35\"", screen);
