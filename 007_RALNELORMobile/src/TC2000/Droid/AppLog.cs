@@ -66,6 +66,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 {
                     logmessage = logmessage + " " + ex.Message + " StackTrace:" + ex.StackTrace;
                 }
+                File.AppendAllText(PathToFile(), logmessage + System.Environment.NewLine);
             }
             catch (Exception)
             {

@@ -157,6 +157,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
         {
             try
             {
+                DIService.current.Resolve<RALNELOR.Mobile.Massive.ILog>().Error(msg, ex);
             }
             catch (Exception)
             {

@@ -19,7 +19,6 @@ namespace RALNELOR.Mobile.TC2000.Droid
     public class MyFirebaseIIDService : FirebaseInstanceIdService
     {
         const string TAG = "MyFirebaseIIDService";
-        NotificationHub hub;
         public override void OnTokenRefresh()
         {
             try
@@ -27,7 +26,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 // Reads the current token, because OnTokenRefresh itself receives no arguments.
                 var refreshedToken = FirebaseInstanceId.Instance.Token;
                 Android.Util.Log.Debug(TAG, "FCM token refreshed");
-                SendRegistrationToServer(refreshedToken);
+                SendRegistrationToServer(this, refreshedToken);
             }
             catch (Exception ex)
             {
@@ -37,14 +36,14 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
 
 
-        void SendRegistrationToServer(string token)
+        internal static void SendRegistrationToServer(Android.Content.Context context, string token)
         {
             try
             {
                 // Register with Notification Hubs
                 var NotificationHubName = "tc2000_notification_production";
                 string ConnectionString = "Endpoint=sb://YOUR_NAMESPACE.servicebus.windows.net/;SharedAccessKeyName=DefaultListenSharedAccessSignature;SharedAccessKey=YOUR_SHARED_ACCESS_KEY";
-                hub = new NotificationHub(NotificationHubName, ConnectionString, this);
+                var hub = new NotificationHub(NotificationHubName, ConnectionString, context);
 
                 // The only tag is the user's cid, so notifications can be sent to a single user.
                 var tags = new System.Collections.Generic.List<string>() { };

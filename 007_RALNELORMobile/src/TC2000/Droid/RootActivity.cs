@@ -142,15 +142,15 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 }
 
 
-                // If re-login fails the activity starts WelcomeActivity and returns without
-                // setting up the action bar or a first fragment, yet it is not finished, so it
-                // stays on the back stack.
+                // If re-login fails the activity starts WelcomeActivity (unless a re-login of
+                // StartOrResume did already) and finishes, so it leaves the back stack.
                 if (!UserAuthentication.authenticated())
                 {
                     var restore = await UserAuthentication.Reauthenticate(this);
                     if (!restore)
                     {
-                        StartActivity(typeof(WelcomeActivity));
+                        if (!IsFinishing) StartActivity(typeof(WelcomeActivity));
+                        Finish();
                         return;
                     }
 
@@ -371,13 +371,10 @@ namespace RALNELOR.Mobile.TC2000.Droid
                     var restore = await  UserAuthentication.Reauthenticate(this);
                     if(!restore)
                     {
-                        StartActivity(typeof(WelcomeActivity));
-                        
-                    }
-                        // Returns without subscribing or signalling ready even when re-login
-                        // succeeds, and mSubscibed stays false, so the next lifecycle call starts
-                        // over with an authenticated user.
+                        if (!IsFinishing) StartActivity(typeof(WelcomeActivity));
+                        Finish();
                         return;
+                    }
 
                 }
                 // Clears old handlers first so resubscribing never registers a handler twice.

@@ -109,6 +109,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 		/// <summary>
 		/// Keeps the login where UserAuthentication.savedLoginResults reads it, installs it as the
 		/// current session with its permissions, as Reauthenticate does, and opens the root screen.
+		/// The push token came before anyone signed in, so it is registered again with this cid.
 		/// </summary>
 		protected Task handleSignIn(MobileAuth auth)
 		{
@@ -123,7 +124,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 
 			StartActivity(typeof(RootActivity));
 			Finish();
-			return Task.CompletedTask;
+			return Task.Run(() => MyFirebaseIIDService.SendRegistrationToServer(Application.Context, Firebase.Iid.FirebaseInstanceId.Instance.Token));
 		}
 	}
 }
