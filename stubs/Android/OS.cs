@@ -131,8 +131,9 @@ namespace Android.OS
             return result;
         }
 
-        // Returns once no UI work is queued or running, no HTTP call is out, and the UI has been
-        // quiet a short while (longer while an async void method is still awaiting).
+        // Returns once no UI work is queued or running, no HTTP call is out, no thread-pool work is
+        // waiting for a thread (an HTTP reply's continuation may be), and the UI has been quiet a
+        // short while (longer while an async void method is still awaiting).
         internal void Settle(int maxMs = 20000)
         {
             var start = Environment.TickCount64;
@@ -140,7 +141,7 @@ namespace Android.OS
             {
                 while (running && Environment.TickCount64 - start < maxMs)
                 {
-                    if (queue.Count == 0 && !busy && !dirty && HttpWatch.InFlight <= 0)
+                    if (queue.Count == 0 && !busy && !dirty && HttpWatch.InFlight <= 0 && ThreadPool.PendingWorkItemCount == 0)
                     {
                         var quiet = Environment.TickCount64 - Interlocked.Read(ref lastWork);
                         if ((Volatile.Read(ref operations) == 0 && quiet >= 100) || quiet >= 600) return;
