@@ -72,7 +72,7 @@ namespace RALNELOR.Tests
         {
             using var s = new AppSession();
             Assert.Contains("toolbar Toolbar \"WatchLists\"", s.SignUp());
-            Assert.Contains("templates Spinner selected 0 \"Price and Volume\" of: Price and Volume | Moving Averages | Momentum", s.Run("drawer 4", "item wsList 0"));
+            Assert.Contains("template Spinner selected 0 \"Price and Volume\" of: Price and Volume | Moving Averages | Momentum", s.Run("drawer 4", "item wsList 0"));
             Assert.Contains("title: Forex", s.Run("back"));
             Assert.Contains("title: WatchLists", s.Run("back"));
             var drawer = s.Run("back");
