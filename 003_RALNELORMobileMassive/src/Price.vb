@@ -278,6 +278,7 @@ Public Class ClientPacketHandler
     Private Shared _Broker As BrokerServiceSocket
     Private Shared _SystemLists As ListServiceSocket
     Private Shared _MarketData As MarketDataServiceSocket
+    Private Shared _UserItems As UserItemServiceSocket
 
     ''' <summary>
     ''' Shared across every instance, so a second Register or a second ClientPacketHandler replaces
@@ -313,6 +314,12 @@ Public Class ClientPacketHandler
         End Get
     End Property
 
+    Public Shared ReadOnly Property UserItems As UserItemServiceSocket
+        Get
+            Return _UserItems
+        End Get
+    End Property
+
     Public Sub New(log As ILog)
         _Log = log
     End Sub
@@ -326,11 +333,13 @@ Public Class ClientPacketHandler
         _Broker = New BrokerServiceSocket(_Log, sender)
         _SystemLists = New ListServiceSocket(_Log, sender)
         _MarketData = New MarketDataServiceSocket(_Log, sender)
+        _UserItems = New UserItemServiceSocket(_Log, sender)
 
         AddPacketHandler(_Auth)
         AddPacketHandler(_SystemLists)
         AddPacketHandler(_MarketData)
         AddPacketHandler(_Broker)
+        AddPacketHandler(_UserItems)
     End Sub
 
     ''' <summary>

@@ -1,7 +1,9 @@
 // Stand-in for the socket server: accepts TCP on 127.0.0.1, reads and writes Atlas frames (AtlasDP),
 // answers pings, completes the handshake with its own 3072-bit RSA key, checks and decrypts secure
-// packets and sends secure replies, and serves the login, the system lists and the broker requests
-// (accounts, orders by account, placing an order) with part 003's packets and serializers.
+// packets and sends secure replies, and serves the login, the system lists, the user item lists
+// (chart templates, watchlists, scans), market data subscriptions (one answer of last prices, no
+// stream) and the broker requests (accounts, orders by account, placing an order) with part 003's
+// packets and serializers.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -14,6 +16,7 @@ using RALNELOR.Mobile.AESCrypt1;
 using RALNELOR.Mobile.Atlas;
 using RALNELOR.Mobile.Massive;
 using RALNELOR.Mobile.Massive.Socket.Packets;
+using RALNELOR.Mobile.Massive.Socket.Packets.MarketData;
 
 namespace RALNELOR.Stubs.Server
 {
@@ -165,6 +168,25 @@ namespace RALNELOR.Stubs.Server
                     var inner = Open(dp.Data);
                     if (inner != null) HandleSecure(inner);
                 }
+                else if (dp.MainType == (byte)MobileDataPackage.PackageType.SubscribeMarketData)
+                {
+                    MarketData(new MarketDataSubscription(dp.Data));
+                }
+            }
+
+            /// <summary>Once signed in, answers the subscribed IDs of known symbols with their last prices in one bulk packet, delayed unless the user has real-time; nothing streams, so unsubscribed IDs need no work.</summary>
+            void MarketData(MarketDataSubscription sub)
+            {
+                var bulk = new MarketDataBulkPacket();
+                lock (db.Lock)
+                {
+                    if (user == null) return;
+                    foreach (var id in sub.Subscribe.Where(db.Symbols.ContainsKey))
+                        bulk.Packets.Add(new MarketDataPacket { StockID = id, Value = (decimal)db.Symbols[id].Last, marketDt = DateTime.Now, isDelayed = !user.Rt });
+                }
+                if (bulk.Packets.Count == 0) return;
+                var pb = bulk.SerializeSelf();
+                Send(new AtlasDP(pb.MainType, pb.SubType) { Data = pb.Bytes });
             }
 
             /// <summary>Reads the client's public key and answers with the shared AES key and the hash key, encrypted with the client's key.</summary>
@@ -277,6 +299,11 @@ namespace RALNELOR.Stubs.Server
                         Reply(rp.MainType, request, false, "Not signed in.", null);
                         return;
                     }
+                    if (rp.MainType == MobileDataPackage.PackageType.UserItemList)
+                    {
+                        UserItems(rp);
+                        return;
+                    }
                     switch (request)
                     {
                         case MobileDataPackage.RequestType.GetSystemLists:
@@ -318,6 +345,30 @@ namespace RALNELOR.Stubs.Server
                     packet.Items.Add(new IDNamePair { ID = l.ID, Name = l.Name, Desc = l.Group, Type = "List" });
                 }
                 Reply(rp.MainType, MobileDataPackage.RequestType.GetSystemLists, true, "", packet.SerializeSelf().Bytes);
+            }
+
+            /// <summary>The sub type names the list: the chart templates, the user's watchlists or the easy scans.</summary>
+            void UserItems(RequestPacket rp)
+            {
+                IEnumerable<IDNamePair> items;
+                switch ((MobileDataPackage.UserItemTypeEnum)rp.SubType)
+                {
+                    case MobileDataPackage.UserItemTypeEnum.ChartTemplates:
+                        items = db.Templates.Select(t => new IDNamePair { ID = t.Value, Name = t.Key });
+                        break;
+                    case MobileDataPackage.UserItemTypeEnum.WatchLists:
+                        items = user.WatchLists.Select(w => new IDNamePair { ID = w.ID, Name = w.Name });
+                        break;
+                    case MobileDataPackage.UserItemTypeEnum.UserScans:
+                        items = db.Scans.Select(s => new IDNamePair { ID = s.ID, Name = s.Name });
+                        break;
+                    default:
+                        Reply(rp.MainType, (MobileDataPackage.RequestType)rp.SubType, false, "Unknown list.", null);
+                        return;
+                }
+                var packet = new IDNamePairListPacket();
+                packet.Items.AddRange(items);
+                Reply(rp.MainType, (MobileDataPackage.RequestType)rp.SubType, true, "", packet.SerializeSelf().Bytes);
             }
 
             void Accounts(RequestPacket rp)

@@ -74,6 +74,7 @@ Public Class ServerWebTests
         Dim free = Await users.EmailExists("free" & email, app)
         Assert.True(free.cid > 0)
         Assert.Equal(MobileAuth.SteppedLoginState_Enum.Signup, free.LoginState)
+        Assert.NotEmpty((Await users.EmailExists("", app)).err)
     End Function
 
     <Fact>

@@ -1,7 +1,9 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using RALNELOR.Mobile.Atlas;
+using RALNELOR.Mobile.Interfaces;
 using RALNELOR.Mobile.Legacy;
 using RALNELOR.Mobile.Massive;
 using RALNELOR.Stubs.Server;
@@ -49,30 +51,41 @@ namespace RALNELOR.Tests
             return await tcs.Task.WaitAsync(TimeSpan.FromSeconds(10));
         }
 
-        [Fact]
-        public async Task SessionLogsInListsAccountsPlacesAndListsAnOrder()
+        /// <summary>A new user signed in on the web, and a client whose services ClientPacketHandler has registered, not yet started.</summary>
+        static async Task<(MobileAuth auth, AtlasSocketClient client)> Registered(string email)
         {
-            using var server = StandInServer.Start();
-            using var settings = server.UseSettings();
-            var auth = await new UserService().Create("Nick", "socket@example.test", "pw", "pw", false, new TestApp());
+            var auth = await new UserService().Create("Nick", email, "pw", "pw", false, new TestApp());
             UserAuth.SetAuth(auth.cid, auth.wid, auth.token, auth.dt, auth.rt, DateTime.Now);
-
             var log = new NoLog();
             var handler = new ClientPacketHandler(log);
             var state = new AppState();
             var client = new AtlasSocketClient(log, handler, 5000, state.SocketIP, state.SocketPort);
             handler.Register(client);
+            return (auth, client);
+        }
+
+        static async Task<LoginResult> StartAndLogIn(AtlasSocketClient client)
+        {
             var loggedIn = new TaskCompletionSource<LoginResult>(TaskCreationOptions.RunContinuationsAsynchronously);
+            ClientPacketHandler.Auth.Authenticated += lr => loggedIn.TrySetResult(lr);
+            client.StartAndStayConnected();
+            return await Within(loggedIn);
+        }
+
+        [Fact]
+        public async Task SessionLogsInListsAccountsPlacesAndListsAnOrder()
+        {
+            using var server = StandInServer.Start();
+            using var settings = server.UseSettings();
+            var (auth, client) = await Registered("socket@example.test");
             var listsIn = new TaskCompletionSource<bool>(TaskCreationOptions.RunContinuationsAsynchronously);
             var placed = new TaskCompletionSource<(Order order, bool ok)>(TaskCreationOptions.RunContinuationsAsynchronously);
             var listed = new TaskCompletionSource<int>(TaskCreationOptions.RunContinuationsAsynchronously);
-            ClientPacketHandler.Auth.Authenticated += lr => loggedIn.TrySetResult(lr);
             ClientPacketHandler.SystemLists.ListsUpdated += () => listsIn.TrySetResult(true);
             ClientPacketHandler.Broker.SubmitOrderResult += (o, ok, message) => placed.TrySetResult((o, ok));
             ClientPacketHandler.Broker.OrdersUpdated += id => listed.TrySetResult(id);
 
-            client.StartAndStayConnected();
-            Assert.Equal(auth.cid, (await Within(loggedIn)).ContactID);
+            Assert.Equal(auth.cid, (await StartAndLogIn(client)).ContactID);
             Assert.True(await Within(listsIn));
 
             var broker = ClientPacketHandler.Broker;
@@ -94,6 +107,34 @@ namespace RALNELOR.Tests
             var stored = Assert.Single(broker.OrdersForAccount(account.ID));
             Assert.Equal(result.order.OrderID, stored.OrderID);
             Assert.Equal("MSFT", stored.Symbol);
+        }
+
+        [Fact]
+        public async Task SessionGetsMarketDataAndUserItemLists()
+        {
+            using var server = StandInServer.Start();
+            using var settings = server.UseSettings();
+            var (_, client) = await Registered("items@example.test");
+            await StartAndLogIn(client);
+            var quote = new TaskCompletionSource<(int id, decimal value, bool delayed)>(TaskCreationOptions.RunContinuationsAsynchronously);
+            var templates = new TaskCompletionSource<List<IDNamePair>>(TaskCreationOptions.RunContinuationsAsynchronously);
+            var lists = new TaskCompletionSource<List<IDNamePair>>(TaskCreationOptions.RunContinuationsAsynchronously);
+            var scans = new TaskCompletionSource<List<IDNamePair>>(TaskCreationOptions.RunContinuationsAsynchronously);
+            ClientPacketHandler.MarketData.MarketData += (id, value, dt, delayed, bats) => quote.TrySetResult((id, value, delayed));
+            var items = ClientPacketHandler.UserItems;
+            items.ChartTemplatesUpdated += l => templates.TrySetResult(l);
+            items.WatchListsUpdated += l => lists.TrySetResult(l);
+            items.ScansUpdated += l => scans.TrySetResult(l);
+
+            ClientPacketHandler.MarketData.Subscribe(6363);
+            Assert.Equal((6363, 415.20m, true), await Within(quote));
+
+            items.UpdateChartTemplates();
+            items.UpdateWatchlists();
+            items.UpdateScans();
+            Assert.Equal(new[] { "Price and Volume", "Moving Averages", "Momentum" }, (await Within(templates)).Select(i => i.Name));
+            Assert.Equal("My Watchlist", Assert.Single(await Within(lists)).Name);
+            Assert.Equal(new[] { "S1", "S2", "S3", "S4" }, (await Within(scans)).Select(i => i.ID));
         }
     }
 }
