@@ -123,8 +123,11 @@ namespace RALNELOR.Tests
             using var requests = new SymbolDataRequests();
             s.SignUp();
             var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "wait 6000");
+            // Counted from just after a refresh, for less than two periods: one loop refreshes once more, a second loop adds its own.
+            var seen = Volatile.Read(ref requests.Count);
+            for (int i = 0; i < 600 && Volatile.Read(ref requests.Count) == seen; i++) Thread.Sleep(10);
             Interlocked.Exchange(ref requests.Count, 0);
-            var after = s.Run("wait 5000");
+            var after = s.Run("wait 8000");
             Assert.Equal(1, requests.Count);
             Assert.NotEqual(before.Split("rtDate")[1], after.Split("rtDate")[1]);
         }

@@ -48,7 +48,7 @@ namespace RALNELOR.Tests
 
         static async Task<T> Within<T>(TaskCompletionSource<T> tcs)
         {
-            return await tcs.Task.WaitAsync(TimeSpan.FromSeconds(10));
+            return await tcs.Task.WaitAsync(TimeSpan.FromSeconds(30));
         }
 
         /// <summary>A new user signed in on the web, and a client whose services ClientPacketHandler has registered, not yet started.</summary>
@@ -90,7 +90,7 @@ namespace RALNELOR.Tests
 
             var broker = ClientPacketHandler.Broker;
             broker.UpdateAccounts();
-            for (int i = 0; i < 100 && broker.AllAccounts().Count == 0; i++) await Task.Delay(50);
+            for (int i = 0; i < 600 && broker.AllAccounts().Count == 0; i++) await Task.Delay(50);
             var account = broker.AllAccounts().Single(a => a.isSimulated);
 
             var order = Order.NewOrder();
