@@ -165,6 +165,9 @@ namespace StandIn
                     var choice = Index(Arg(0), (dialog.items?.Length ?? 0) + dialog.buttons.Count);
                     Act(() => dialog.Press(choice));
                     break;
+                case "pause":
+                    Act(() => { top.PerformPause(); top.PerformResume(); });
+                    break;
                 case "back":
                     Dialog open;
                     lock (ActivityThread.Dialogs) open = ActivityThread.Dialogs.LastOrDefault();

@@ -49,6 +49,10 @@ namespace RALNELOR.Tests
                 var asOf = Line(screen, "RTDate");
                 Assert.NotEqual(asOf, Line(s.Run("wait 6000"), "RTDate"));
 
+                // After a pause alone (a dialog over the screen) the refresh goes on.
+                asOf = Line(s.Run("pause", "wait 5500"), "RTDate");
+                Assert.NotEqual(asOf, Line(s.Run("wait 6000"), "RTDate"));
+
                 screen = s.Run("item PortfolioList 2");
                 Assert.Contains("picturechartviewpager ViewPager page 2 of 3", screen);
                 Assert.Contains("subtitle: NVDA", screen);
@@ -72,7 +76,8 @@ namespace RALNELOR.Tests
             {
                 s.SignUp();
                 OpenTicket(s);
-                s.Run("type Qty 0", "tap SubmitOrder");
+                Assert.Contains("toast: Order Failed:The quantity and limit price must be numbers.", s.Run("tap SubmitOrder"));
+                s.Run("wait 1000", "type Qty 0", "tap SubmitOrder");
                 Assert.Contains("toast: Order Failed:The quantity must be positive.", Await(s, "toast: Order"));
 
                 s.Run("wait 1000", "select Account 1", "select Side 1", "type Qty 10", "select OrderType 1",

@@ -288,6 +288,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             }
             catch (Exception ex)
             {
+                Log.Error("loadData failed", ex);
             }
             finally
             {
@@ -379,7 +380,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
                     await Task.Delay(5000);
                     if (DateTime.Now.Subtract(LastScroll).TotalSeconds > 1.5 && null != adapter  && adapter.Count >0)
                     {
-                            updateVisibleData();
+                            // On the UI thread, so the rows are not read while a sort replaces them.
+                            Activity?.RunOnUiThread(updateVisibleData);
                     }
                 }
             });
@@ -414,13 +416,21 @@ namespace RALNELOR.Mobile.TC2000.Droid
             base.OnStart();
         }
         /// <summary>
-        /// Stops the refresh loop while the fragment is not in the foreground; OnStart starts a new
-        /// one.
+        /// Stops the refresh loop while the fragment is not in the foreground; OnStart, or OnResume
+        /// after a pause alone, starts a new one.
         /// </summary>
         public override void OnPause()
         {
             _cancelSource.Cancel();
             base.OnPause();
+        }
+        public override void OnResume()
+        {
+            if (_cancelSource.IsCancellationRequested)
+            {
+                startBGTask();
+            }
+            base.OnResume();
         }
         public override void OnStop()
         {
@@ -428,7 +438,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
             this.RootActivity().ClearRightActionButtons();
             this.Unsubscribe();
             _cancelSource.Cancel();
-            base.OnPause();
+            base.OnStop();
         }
         public override void OnDestroy()
         {

@@ -214,6 +214,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             {
                 var orders = ClientPacketHandler.Broker.OrdersForAccount(accountID);
                 Activity.RunOnUiThread(() => setData(orders));
+                reset.Set();
             }
         }
 
@@ -282,8 +283,8 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         {
         }
         /// <summary>
-        /// Nothing in this class calls Set, so each load always runs the full 10 s wait before
-        /// hiding progress.
+        /// Set when the selected account's orders arrive, so a load hides progress then, or after
+        /// 10 s at most.
         /// </summary>
         AsyncAutoResetEvent reset = new AsyncAutoResetEvent(false);
         private async Task loadData()
@@ -301,8 +302,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             }
             catch (Exception e)
             {
-                
-                
+                Log.Error("BrokerageOrdersFragment loadData failed", e);
             }
             finally
             {
@@ -330,11 +330,14 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         void startBGTask()
         {
             _cancelSource = new CancellationTokenSource();
+            // Copied to a local so this loop stops on its own token, even after a later call
+            // replaces _cancelSource.
+            var cancelSource = _cancelSource;
             // StartNew with an async lambda returns as soon as the first await is hit, so _bgTask
             // does not track the loop.
             _bgTask = Task.Factory.StartNew(async () =>
             {
-                while (!_cancelSource.IsCancellationRequested)
+                while (!cancelSource.IsCancellationRequested)
                 {
                     await Task.Delay(5000);
                     // Refreshes only when scrolling has been idle over 1.5 s and there are rows;
@@ -398,7 +401,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             this.RootActivity().ClearRightActionButtons();
             this.Unsubscribe();
             _cancelSource.Cancel();
-            base.OnPause();
+            base.OnStop();
         }
 
         public override void OnDestroy()

@@ -160,9 +160,11 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
         private async Task loadData()
         {
+            // Kept, so progress is hidden even when the fragment is detached before the load ends.
+            IFragmentRoot root = this.RootActivity();
             try
             {
-                this.RootActivity().showProgress();
+                root.showProgress();
                 switch (_mode)
                 {
                     case WatchListViewState.ListModeEnum.Portfolio:
@@ -201,7 +203,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             }
             finally
             {
-                this.RootActivity().hideProgress();
+                root.hideProgress();
             }
         }
     }

@@ -28,7 +28,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         string _symbol;        
         int _accountID;
         /// <summary>
-        /// Used only when the parameterless constructor runs.
+        /// MSFT's ID for the parameterless constructor; the symbol constructor sets its own.
         /// </summary>
         int _symbolID = 6363;
         View _view;
@@ -55,9 +55,10 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             _symbol = "MSFT";
         }
 
-        public TradeTicketFragment(string symbol,int accountID) : base()
+        public TradeTicketFragment(string symbol, int symbolID, int accountID) : base()
         {
             _symbol = symbol;
+            _symbolID = symbolID;
             _accountID = accountID;
         }
 
@@ -171,7 +172,15 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         {
             // pendingOrder is set before sending so a result that comes back at once still matches
             // its ClientID.
-            pendingOrder = orderFromUI();
+            try
+            {
+                pendingOrder = orderFromUI();
+            }
+            catch (FormatException)
+            {
+                this.RootActivity().Toast("Order Failed:The quantity and limit price must be numbers.");
+                return;
+            }
             // A new event per send keeps a Set meant for an older order from ending this wait.
             reset = new AsyncAutoResetEvent(false);
             ClientPacketHandler.Broker.SubmitOrder(pendingOrder);
@@ -222,8 +231,8 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             Order order = Order.NewOrder();
             order.Symbol = _symbol;
             order.BFCID = _symbolID;
-            // Convert.ToDecimal throws FormatException on blank or non-numeric text, and it is not
-            // caught on the way to the send.
+            // Convert.ToDecimal throws FormatException on blank or non-numeric text; sendOrder
+            // then sends nothing.
             order.Quantity = Convert.ToDecimal((_Qty).Text);
             order.AccountID = Convert.ToInt32(accounts[_Account.SelectedItemPosition].i);
             order.OrdrType = OrderTypeForIndex(_orderType.SelectedItemPosition);
