@@ -67,16 +67,16 @@ Public Class AsyncAutoResetEvent
 
         Dim delayTask As Task = Task.Delay(timeout, cancellationToken)
         ' WhenAny does not throw on cancellation. A cancelled token makes the delay task win, so
-        ' the result is False.
+        ' the result is False unless Set has already released this waiter.
         Dim winner As Task = Await Task.WhenAny(completionSource.Task, delayTask)
         If winner.Id = completionSource.Task.Id Then
             Return True
         Else
             SyncLock waiters
                 ' This stops a later Set from spending its release on a caller that already timed
-                ' out.
-                waiters.Remove(completionSource)
-                Return False
+                ' out. A waiter that is no longer listed was already released by Set, so it got
+                ' the signal.
+                Return Not waiters.Remove(completionSource)
             End SyncLock
         End If
     End Function

@@ -59,11 +59,12 @@ Public Class BrokerServiceSocket
     Private _All As New List(Of BrokerageAccount)
 
     ''' <summary>
-    ''' Returns the cached list itself, which each account update clears and refills in place.
+    ''' Returns a copy of the cached list, taken under the lock each account update holds while it
+    ''' clears and refills the list in place.
     ''' </summary>
     Public Function AllAccounts() As System.Collections.Generic.List(Of BrokerageAccount)
         SyncLock accountLock
-            Return _All
+            Return New List(Of BrokerageAccount)(_All)
         End SyncLock
     End Function
 

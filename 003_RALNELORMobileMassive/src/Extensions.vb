@@ -26,8 +26,9 @@ Public Module Extensions
 
     <System.Runtime.CompilerServices.Extension()>
     Public Function CompressionOption(ByVal dec As Decimal, ByVal significantDigits As Integer) As (DecimalCompression, Decimal)
-        ' Values at or above about 42,949,672.95 come back unchanged with None.
-        If Convert.ToDouble(dec) < UInt32.MaxValue / 100 Then
+        ' Negative values, and values at or above about 42,949,672.95, come back unchanged with
+        ' None: the reader takes the scaled forms as unsigned.
+        If dec >= 0 AndAlso Convert.ToDouble(dec) < UInt32.MaxValue / 100 Then
             Dim multiplied As Decimal = Math.Round(dec * 100, significantDigits)
             If multiplied < UInt16.MaxValue Then
                 Return (DecimalCompression.Short100Multiplier, multiplied)

@@ -46,7 +46,7 @@ Public Class ListServiceSocket
     ''' ListsUpdated is raised inside the lock.
     ''' </summary>
     Private Sub OnListsUpdated(items As List(Of IDNamePair))
-        SyncLock _system
+        SyncLock _Index
             _system = items
             _Index.Clear()
             For Each i In items

@@ -35,12 +35,13 @@ Public Class MarketDataServiceSocket
     End Function
 
     ''' <summary>
-    ''' Keeps the caller's set instance, so later Subscribe and Unsubscribe calls change that set.
-    ''' IDs missing from it are not sent as unsubscriptions.
+    ''' Replaces the recorded IDs with those of the caller's set; the set itself is not kept. IDs
+    ''' missing from it are not sent as unsubscriptions.
     ''' </summary>
     Public Function Subscribe(symbolIDs As System.Collections.Generic.HashSet(Of Integer)) As Boolean
         SyncLock mSubscribedSymbols
-            mSubscribedSymbols = symbolIDs
+            mSubscribedSymbols.Clear()
+            mSubscribedSymbols.UnionWith(symbolIDs)
             SendSubscriptions()
         End SyncLock
         Return True

@@ -584,8 +584,9 @@ Public Class Order
         If (m_dnu_RelativePegOffsetSettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativePegOffsetSettings Is Nothing) Then
-                    m_dnu_RelativePegOffsetSettings = New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.ePegOffset)
-                    m_dnu_RelativePegOffsetSettings.FromSaveString(Settings(eOrderSetting.eRelPeg))
+                    Dim lSettings As New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.ePegOffset)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelPeg))
+                    m_dnu_RelativePegOffsetSettings = lSettings
 
                 End If
             End SyncLock
@@ -598,8 +599,9 @@ Public Class Order
         If (m_dnu_RelativeTrailAmountSettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativeTrailAmountSettings Is Nothing) Then
-                    m_dnu_RelativeTrailAmountSettings = New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eTrailAmount)
-                    m_dnu_RelativeTrailAmountSettings.FromSaveString(Settings(eOrderSetting.eRelTrail))
+                    Dim lSettings As New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eTrailAmount)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelTrail))
+                    m_dnu_RelativeTrailAmountSettings = lSettings
 
                 End If
             End SyncLock
@@ -612,8 +614,9 @@ Public Class Order
         If (m_dnu_RelativeLimitOffsetSettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativeLimitOffsetSettings Is Nothing) Then
-                    m_dnu_RelativeLimitOffsetSettings = New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eLimitOffset)
-                    m_dnu_RelativeLimitOffsetSettings.FromSaveString(Settings(eOrderSetting.eRelLimitOffset))
+                    Dim lSettings As New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eLimitOffset)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelLimitOffset))
+                    m_dnu_RelativeLimitOffsetSettings = lSettings
 
                 End If
             End SyncLock
@@ -626,8 +629,9 @@ Public Class Order
         If (m_dnu_RelativeLimitSettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativeLimitSettings Is Nothing) Then
-                    m_dnu_RelativeLimitSettings = New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eLimitPrice)
-                    m_dnu_RelativeLimitSettings.FromSaveString(Settings(eOrderSetting.eRelLmt))
+                    Dim lSettings As New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eLimitPrice)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelLmt))
+                    m_dnu_RelativeLimitSettings = lSettings
 
                 End If
             End SyncLock
@@ -646,8 +650,9 @@ Public Class Order
         If mConditions Is Nothing Then
             SyncLock mSettingObjectSync
                 If mConditions Is Nothing Then
-                    mConditions = New OrderTriggerConditions(Me)
-                    mConditions.FromSaveString(Settings(eOrderSetting.eConditions))
+                    Dim lConditions As New OrderTriggerConditions(Me)
+                    lConditions.FromSaveString(Settings(eOrderSetting.eConditions))
+                    mConditions = lConditions
                 End If
             End SyncLock
 
@@ -729,8 +734,9 @@ Public Class Order
         If (m_dnu_RelativeStopSettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativeStopSettings Is Nothing) Then
-                    m_dnu_RelativeStopSettings = New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eStopPrice)
-                    m_dnu_RelativeStopSettings.FromSaveString(Settings(eOrderSetting.eRelStop))
+                    Dim lSettings As New RelativePriceSettings(Me, RelativePriceSettings.eRelativePriceTarget.eStopPrice)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelStop))
+                    m_dnu_RelativeStopSettings = lSettings
 
                 End If
             End SyncLock
@@ -743,8 +749,9 @@ Public Class Order
         If (m_dnu_RelativeQuantitySettings Is Nothing) Then
             SyncLock mSettingObjectSync
                 If (m_dnu_RelativeQuantitySettings Is Nothing) Then
-                    m_dnu_RelativeQuantitySettings = New RelativeQuantitySettings(Me)
-                    m_dnu_RelativeQuantitySettings.FromSaveString(Settings(eOrderSetting.eRelQty))
+                    Dim lSettings As New RelativeQuantitySettings(Me)
+                    lSettings.FromSaveString(Settings(eOrderSetting.eRelQty))
+                    m_dnu_RelativeQuantitySettings = lSettings
 
                 End If
             End SyncLock
@@ -1019,21 +1026,21 @@ Public Class Order
 
 #Region "ToFromByte"
     ''' <summary>
-    ''' All errors are swallowed. If fromBytes throws partway through, the fields read before the
-    ''' failure have already been overwritten, so the order can be left partly loaded.
+    ''' Errors are passed on to the caller. If fromBytes throws partway through, the fields read
+    ''' before the failure have already been overwritten, so the order can be left partly loaded.
     ''' </summary>
     Public Sub FromSaveString(dat As String)
         Try
             Dim el As XElement = XElement.Parse(dat)
             Me.FromSaveXML(el)
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
     Public Sub FromSaveXML(xEl As XElement)
         Try
-            ' A missing dat attribute leaves the order unchanged. Invalid Base64 is swallowed.
+            ' A missing dat attribute leaves the order unchanged. Invalid Base64 throws.
             Dim dat = xEl.Attribute("dat")
             If dat IsNot Nothing Then
                 Dim b = Convert.FromBase64String(dat.Value)
@@ -1041,7 +1048,7 @@ Public Class Order
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

@@ -408,7 +408,7 @@ Public Class RelativePriceSettings
                     End If
             End Select
             If aChanged = True Then
-                mOrder.RaiseDataChanged(OrderEventTarget)
+                mOrder.RaiseDataChanged(ValueEventTarget)
             End If
         End Set
     End Property
@@ -534,7 +534,8 @@ Public Class RelativePriceSettings
         If IsStepTo() Then
             Return "Step" & TextUpdate()
         End If
-        Return TextRelativeTo() & TextOffset() & TextUpdate()
+        ' For ePercentNatToFar the offset is the Nat-to-Far fraction, already shown by the label.
+        Return TextRelativeTo() & If(mRelativeTo = ePriceRelativeTo.ePercentNatToFar, "", TextOffset()) & TextUpdate()
     End Function
 
     ''' <summary>
@@ -623,7 +624,7 @@ Public Class RelativePriceSettings
                     sDesc = "Far"
                     aPositive = True
                 Else
-                    sDesc = "Nat"
+                    sDesc = "Far"
                     aPositive = False
                 End If
                 If aOrder Is Nothing OrElse aOrder.isBuyOrCover Then

@@ -287,9 +287,9 @@ Public Class RelativeQuantitySettings
   End Function
 
   ''' <summary>
-  ''' Fields are set directly, so no change notification is raised. An absent EL or RD leaves the
-  ''' current flag, and an absent PAd clears it. An empty string resets to defaults but leaves
-  ''' RoundTo100PercentAdd. Malformed text throws from Parse.
+  ''' Fields are set directly, so no change notification is raised. An absent EL or RD turns its
+  ''' flag off, as ToSaveString writes them only when set, and an absent PAd clears it. An empty
+  ''' string resets to defaults but leaves RoundTo100PercentAdd. Malformed text throws from Parse.
   ''' </summary>
   Public Sub FromSaveString(dat As String)
     If String.IsNullOrEmpty(dat) Then
@@ -304,10 +304,10 @@ Public Class RelativeQuantitySettings
     If lAttr IsNot Nothing Then mRelativeTo = CType(Integer.Parse(lAttr.Value), eQuantityRelativeTo)
 
     lAttr = lElem.Attribute("EL")
-    If lAttr IsNot Nothing Then mEvenLots = True
+    mEvenLots = lAttr IsNot Nothing
 
     lAttr = lElem.Attribute("RD")
-    If lAttr IsNot Nothing Then mRoundDown = True
+    mRoundDown = lAttr IsNot Nothing
 
     lAttr = lElem.Attribute("RP")
     If lAttr IsNot Nothing Then mRelativePercent = Decimal.Parse(lAttr.Value)

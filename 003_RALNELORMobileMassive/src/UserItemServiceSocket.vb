@@ -81,7 +81,7 @@ Public Class UserItemServiceSocket
     Public ReadOnly Property ChartTemplates As List(Of IDNamePair)
         Get
             SyncLock _chartTemplates
-                Return _chartTemplates
+                Return New List(Of IDNamePair)(_chartTemplates)
             End SyncLock
         End Get
     End Property
@@ -89,7 +89,7 @@ Public Class UserItemServiceSocket
     Public ReadOnly Property Watchlists As List(Of IDNamePair)
         Get
             SyncLock _watchlists
-                Return _watchlists
+                Return New List(Of IDNamePair)(_watchlists)
             End SyncLock
         End Get
     End Property
@@ -97,7 +97,7 @@ Public Class UserItemServiceSocket
     Public ReadOnly Property Scans As List(Of IDNamePair)
         Get
             SyncLock _scans
-                Return _scans
+                Return New List(Of IDNamePair)(_scans)
             End SyncLock
         End Get
     End Property
@@ -107,9 +107,10 @@ Public Class UserItemServiceSocket
     Public Event ScansUpdated(ByVal items As List(Of IDNamePair))
 
     ''' <summary>
-    ''' The list is cleared and refilled in place, so a list already taken from ChartTemplates sees
-    ''' the new contents. The event is raised while the lock is held, so handlers run with the lock
-    ''' held, and they get the received list, not the stored one.
+    ''' The list is cleared and refilled in place under its lock; ChartTemplates returns a copy taken
+    ''' under the same lock, so a list already taken from it keeps its contents. The event is raised
+    ''' while the lock is held, so handlers run with the lock held, and they get the received list,
+    ''' not the stored one.
     ''' </summary>
     Private Sub OnChartTemplatesUpdated(ByVal items As List(Of IDNamePair))
         SyncLock _chartTemplates

@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.Threading
 Imports RALNELOR.Mobile.Interfaces
 Imports RALNELOR.Mobile.Massive
 Imports RALNELOR.Mobile.Massive.Socket.Packets
@@ -34,6 +35,18 @@ Public Class RecordingSender
     Public Sub Warn(message As String, ParamArray args() As String) Implements ILog.Warn
     End Sub
     Public Sub [Error](message As String, ex As Exception) Implements ILog.Error
+    End Sub
+End Class
+
+''' <summary>
+''' Holds the continuations posted to it until the test runs them, so the test picks what runs
+''' between a timeout and the code that awaits it.
+''' </summary>
+Public Class HeldContext
+    Inherits SynchronizationContext
+    Public ReadOnly Posted As New System.Collections.Concurrent.BlockingCollection(Of Action)
+    Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+        Posted.Add(Sub() d(state))
     End Sub
 End Class
 
@@ -116,11 +129,58 @@ Public Class MassiveTests
         Dim bulk As New MarketDataBulkPacket
         bulk.Packets.Add(New MarketDataPacket With {.StockID = 70000, .Value = 1234567.5D})
         bulk.Packets.Add(New MarketDataPacket With {.StockID = 2, .Value = 3.5D})
+        bulk.Packets.Add(New MarketDataPacket With {.StockID = 3, .Value = -700.25D})
 
         Deliver(New MarketDataPacket With {.StockID = 42, .Value = 12.34D, .isDelayed = True})
+        Deliver(New BidAskPacket With {.BidAsk = New BidAsk With {.SymbolID = 7, .Ask = 12.35D, .Bid = 12.3D, .AskSize = 100, .BidSize = 200}})
         Deliver(bulk)
 
-        Assert.Equal({"42:12.34:True", "70000:1234567.50:False", "2:3.50:False"}, ticks)
+        Assert.Equal({"42:12.34:True", "70000:1234567.50:False", "2:3.50:False", "3:-700.25:False"}, ticks)
+    End Sub
+
+    <Fact>
+    Public Sub MarketDataUnsubscribesTheSetItSubscribed()
+        Dim symbols As New HashSet(Of Integer) From {6363, 42}
+        ClientPacketHandler.MarketData.Subscribe(symbols)
+        ClientPacketHandler.MarketData.Unsubscribe(symbols)
+
+        Dim sent = rec.Sent.Cast(Of MarketDataSubscription).ToList
+        Assert.Equal({6363, 42}, sent(0).Subscribe)
+        Assert.Equal({6363, 42}, sent(1).Unsubscribe)
+    End Sub
+
+    <Fact>
+    Public Sub UserItemListsStayWholeWhileRepliesArrive()
+        Dim lists As New IDNamePairListPacket
+        lists.Items.Add(New IDNamePair With {.ID = "1", .Name = "Tech"})
+        lists.Items.Add(New IDNamePair With {.ID = "2", .Name = "Energy"})
+        Dim reply = Result(MobileDataPackage.PackageType.UserItemList, CType(MobileDataPackage.UserItemTypeEnum.WatchLists, MobileDataPackage.RequestType), lists.SerializeSelf.Bytes)
+        Deliver(reply)
+
+        Dim names As New List(Of String)
+        For Each item In ClientPacketHandler.UserItems.Watchlists
+            names.Add(item.Name)
+            ' The next reply, handled on the socket's thread while the list is read.
+            Deliver(reply)
+        Next
+        Assert.Equal({"Tech", "Energy"}, names)
+    End Sub
+
+    <Fact>
+    Public Sub AutoResetSignalSetAsTheWaitTimesOutIsNotLost()
+        Dim signal As New AsyncAutoResetEvent(False)
+        Dim held As New HeldContext
+        Dim before = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(held)
+        Dim wait = signal.WaitAsync(TimeSpan.FromMilliseconds(1), CancellationToken.None)
+        SynchronizationContext.SetSynchronizationContext(before)
+
+        ' The delay has won; what follows it waits in the context while Set runs.
+        Dim timedOut As Action = Nothing
+        Assert.True(held.Posted.TryTake(timedOut, 10000))
+        signal.Set()
+        timedOut()
+        Assert.True(wait.Result)
     End Sub
 
     <Fact>
@@ -164,6 +224,16 @@ Public Class MassiveTests
         Assert.Equal("Last -2.00%", price.Description)
         Assert.Equal(200D, qty.CalculateQuantity(New RelativeQuantitySettings.CalcQtyArgs With {.Cash = 10000D, .EstimatedPrice = 12.5D}).Value)
         Assert.Equal("25% of cash", qty.Description)
+
+        Dim saved = qty.ToSaveString
+        qty.EvenLots = True
+        qty.FromSaveString(saved)
+        Assert.False(qty.EvenLots)
+
+        Dim changes As New List(Of Order.eChangeType)
+        AddHandler ord.DataChanged, Sub(c) changes.Add(c)
+        price.Value = 48.5D
+        Assert.Equal({Order.eChangeType.eLimit}, changes)
     End Sub
 
     <Fact>

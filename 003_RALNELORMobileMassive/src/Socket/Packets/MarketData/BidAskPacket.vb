@@ -163,7 +163,7 @@ Namespace Socket.Packets.MarketData
 
                 End Using
 
-                Return SerialReturn(PackageType.MarketDataLast, ms.ToArray)
+                Return SerialReturn(PackageType.MarketDataBidAsk, ms.ToArray)
             End Using
 
 
