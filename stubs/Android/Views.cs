@@ -192,6 +192,7 @@ namespace Android.Views
         IMenuItem Add(int groupId, int itemId, int order, string title);
         IMenuItem FindItem(int id);
         void RemoveItem(int id);
+        void Clear();
     }
 
     public interface IContextMenu : IMenu
@@ -224,6 +225,7 @@ namespace Android.Views
 
         public IMenuItem FindItem(int id) => items.FirstOrDefault(i => i.ItemId == id);
         public void RemoveItem(int id) => items.RemoveAll(i => i.ItemId == id);
+        public void Clear() => items.Clear();
 
         public IContextMenu SetHeaderTitle(string title)
         {

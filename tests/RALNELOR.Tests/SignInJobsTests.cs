@@ -1,7 +1,9 @@
+using System.Diagnostics.Tracing;
 using System.IO;
 using System.Linq;
 using System.Net.Http;
 using System.Text.RegularExpressions;
+using System.Threading;
 
 namespace RALNELOR.Tests
 {
@@ -47,6 +49,10 @@ namespace RALNELOR.Tests
             var root = s.Run("tap btnContinue", "type pwd secret1", "key pwd enter");
             Assert.Contains("activity: RootActivity", root);
             Assert.Contains("title: WatchLists", root);
+            // A reset request that fails is not reported as sent.
+            s.Run("drawer 6", "type txtEmail ann@example.test", "tap btnContinue");
+            s.Server.Stop();
+            Assert.DoesNotContain("Password reset sent", s.Run("tap forgotPassword"));
         }
 
         [Fact]
@@ -59,7 +65,12 @@ namespace RALNELOR.Tests
             // re-login, the screen still answers.
             var prefs = Path.Combine(s.DataFolder, "shared_prefs", "UserInfo.xml");
             File.WriteAllText(prefs, Regex.Replace(File.ReadAllText(prefs), "\"AuthDate\":\"[^\"]*\"", "\"AuthDate\":\"2020-01-01T00:00:00\""));
-            Assert.Contains("title: My Watchlist", s.Run("restart"));
+            using (var relogins = new RequestCounter("UPDATELOGIN"))
+            {
+                Assert.Contains("title: My Watchlist", s.Run("restart"));
+                // Create, start and resume each find the session expired; one re-login serves them.
+                Assert.Equal(1, relogins.Count);
+            }
             Assert.Contains("title: My Watchlist", s.Run("drawer 0", "item mainList 0"));
             // Signing in elsewhere replaces the token the device saved.
             new HttpClient().GetStringAsync(s.Server.AppUrl + "MobileApi/LOGIN?u=ann%40example.test&p=secret1").Wait();
@@ -105,6 +116,25 @@ namespace RALNELOR.Tests
             s.SignUp();
             var log = File.ReadAllText(Path.Combine(s.DataFolder, "device.log"));
             Assert.Matches("token " + token + " tags [1-9][0-9]*\\s+\\S+ D/MyFirebaseIIDService: Successful registration of ID \\w+", log);
+        }
+
+        // Counts the HTTP requests this process starts whose path holds the given text.
+        sealed class RequestCounter : EventListener
+        {
+            readonly string text;
+            public int Count;
+
+            public RequestCounter(string text) { this.text = text; }
+
+            protected override void OnEventSourceCreated(EventSource source)
+            {
+                if (source.Name == "System.Net.Http") EnableEvents(source, EventLevel.Informational);
+            }
+
+            protected override void OnEventWritten(EventWrittenEventArgs e)
+            {
+                if (e.EventName == "RequestStart" && text != null && e.Payload.Any(p => p is string path && path.Contains(text))) Interlocked.Increment(ref Count);
+            }
         }
 
         [Fact]

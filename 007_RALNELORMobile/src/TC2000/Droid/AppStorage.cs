@@ -24,11 +24,18 @@ namespace RALNELOR.Mobile.TC2000.Droid
         }
         public static async void UpdateUserTemplates()
         {
-            await Task.Run(async () =>
+            try
             {
-                var resp = await (new UserService()).UserChartTemplates(() => { });
-                setUserTempaltes(resp.data);
-            });
+                await Task.Run(async () =>
+                {
+                    var resp = await (new UserService()).UserChartTemplates(() => { });
+                    setUserTempaltes(resp.data);
+                });
+            }
+            catch (Exception ex)
+            {
+                logErr("UpdateUserTemplates failed", ex);
+            }
         }
         #region watchlist
 

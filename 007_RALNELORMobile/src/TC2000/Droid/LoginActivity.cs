@@ -65,12 +65,13 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 OnBackPressed();
             };
 
-			// The confirmation is shown only after ForgotPassword finishes; if it throws, no alert
+			// The confirmation is shown only after ForgotPassword finishes; if it fails, no alert
 			// is shown.
 			FindViewById<TextView>(Resource.Id.forgotPassword).Click += async (object sender, EventArgs e) =>
             {
-                await svc.ForgotPassword(UserAuth.Current.PendingEmail, iAppInfo);
-                showAlert("Password reset sent to " + UserAuth.Current.PendingEmail, ToastLength.Long);
+                var auth = await svc.ForgotPassword(UserAuth.Current.PendingEmail, iAppInfo);
+                if (string.IsNullOrEmpty(auth.err))
+                    showAlert("Password reset sent to " + UserAuth.Current.PendingEmail, ToastLength.Long);
             };
         }
     }

@@ -55,6 +55,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
         private Boolean _showToolbar = false;
 
         private AtlasSocketClient socket;
+        private Task<bool> reauthentication;
         private DynamicMenuItems dynamicMenuItems = new DynamicMenuItems();
 
         public const String TAG = "RootActivity";
@@ -149,7 +150,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 // StartOrResume did already) and finishes, so it leaves the back stack.
                 if (!UserAuthentication.authenticated())
                 {
-                    var restore = await UserAuthentication.Reauthenticate(this);
+                    var restore = await Reauthenticate();
                     if (!restore)
                     {
                         if (!IsFinishing) StartActivity(typeof(WelcomeActivity));
@@ -373,7 +374,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 }
                 else
                 {
-                    var restore = await  UserAuthentication.Reauthenticate(this);
+                    var restore = await Reauthenticate();
                     if(!restore)
                     {
                         if (!IsFinishing) StartActivity(typeof(WelcomeActivity));
@@ -399,6 +400,19 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
         }
         
+        /// <summary>
+        /// OnCreate, OnStart and OnResume can each find the session expired before a re-login
+        /// ends, so they share the one still running instead of sending their own.
+        /// </summary>
+        Task<bool> Reauthenticate()
+        {
+            if (reauthentication == null || reauthentication.IsCompleted)
+            {
+                reauthentication = UserAuthentication.Reauthenticate(this);
+            }
+            return reauthentication;
+        }
+
         protected async override void OnResume()
         {
             // StartOrResume is async void and not awaited, so base.OnResume runs before it ends.
@@ -581,8 +595,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
         public override bool OnPrepareOptionsMenu(IMenu menu)
         {
-            // The menu is inflated again on every prepare, so the dynamic items are re-added each
-            // time to match what is currently registered.
+            // The menu is cleared and inflated again on every prepare, so the dynamic items are
+            // re-added each time to match what is currently registered.
+            menu.Clear();
             MenuInflater.Inflate(Resource.Menu.items, menu);
             
             this.dynamicMenuItems.AddPendingItems(menu);

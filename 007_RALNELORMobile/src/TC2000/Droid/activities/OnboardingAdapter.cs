@@ -65,11 +65,11 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
                 text1.Clickable = true;
                 // The BufferType is Spannable so the HTML anchor can be kept as a span in the
                 // text.
-                text1.SetText(Html.FromHtml("This apps works better when used with <a hef='http://www.charting.example/?fromAndroid=true'>TC2000 Software</a>"), TextView.BufferType.Spannable);
+                text1.SetText(Html.FromHtml("This apps works better when used with <a href='http://www.charting.example/?fromAndroid=true'>TC2000 Software</a>"), TextView.BufferType.Spannable);
 
                 TextView text2 = last.FindViewById<TextView>(Resource.Id.text2);
                 text2.Clickable = true;
-                text2.SetText(Html.FromHtml("Learn more at <a hef='http://www.charting.example/?fromAndroid=true'>charting.example</a>"), TextView.BufferType.Spannable);
+                text2.SetText(Html.FromHtml("Learn more at <a href='http://www.charting.example/?fromAndroid=true'>charting.example</a>"), TextView.BufferType.Spannable);
 
                 container.AddView(last);
                 return last;

@@ -56,7 +56,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 			{
 				// In finally so the dialog closes on success, on a refused profile and on an
 				// exception.
-				progress.Hide();
+				progress.Dismiss();
 			}
 
 		}
