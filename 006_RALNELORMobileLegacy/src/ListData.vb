@@ -63,7 +63,7 @@ Public Class ListData
                 Case "price"
                     dir = "asc"
                     Exit Select
-                Case "percent"
+                Case "percent", "perc"
                     dir = "desc"
                     Exit Select
                 Case "sym"

@@ -75,6 +75,9 @@ Public Class LegacyTests
         list = Await repo.ReLoad(list, Nothing)
         Assert.Equal({"1", "sym", "asc"}, {CStr(svc.Asked(2).page), svc.Asked(2).sort, svc.Asked(2).dir})
         Assert.Equal({1, 2}, list.SymbolData.Select(Function(s) s.ID))
+        ' A reload after LoadMore brings back every page loaded.
+        list = Await repo.ReLoad(Await repo.LoadMore(list), Nothing)
+        Assert.Equal({1, 2, 3}, list.SymbolData.Select(Function(s) s.ID))
     End Function
 
     <Fact>

@@ -188,7 +188,12 @@ Public Class ListRepository
         ' Without this, a reload would duplicate rows. If the service returns Nothing, the caller
         ' gets this emptied list back.
         list.ClearData()
-        Return Await Load(ld, list.Name, list, filter)
+        ' Every page loaded so far is asked again from the first (the bound is read once).
+        For p = 1 To Math.Max(ld.page, 1)
+            ld.page = p
+            list = Await Load(ld, list.Name, list, filter)
+        Next
+        Return list
     End Function
 
 
