@@ -52,16 +52,15 @@ Public Class UserService
     End Function
 
     Async Function LoginAsync(ByVal un As String, ByVal pw As String, appInfo As IAppInfo) As Task(Of MobileAuth) Implements IUserService.LoginAsync
-        pw = WebUtility.UrlEncode(pw)
-        un = WebUtility.UrlEncode(un)
         Try
 
-            Dim path As String = getApiUrl(String.Format("LOGIN?u={0}&p={1}{2}", un, pw, getAppInfoParams(appInfo)), True)
+            ' The credentials go in the form-encoded POST body, not in the address.
+            Dim path As String = getApiUrl(String.Format("LOGIN{0}", getAppInfoParams(appInfo, True)), True)
 
-            log.Log("GET {0}", If(path IsNot Nothing, path.Replace("&p=" & pw, "&p=***"), path))
+            log.Log("POST {0}", path)
 
 
-            Dim result As ServiceResult(Of MobileAuth) = Await HTTPGet.GetAsync(Of ServiceResult(Of MobileAuth))(path)
+            Dim result As ServiceResult(Of MobileAuth) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ServiceResult(Of MobileAuth))(Await HTTPPost.PostAsync(path, New Dictionary(Of String, String) From {{"u", un}, {"p", pw}}))
 
 
             Return UnwrapResult(result)
