@@ -73,7 +73,7 @@ namespace RALNELOR.Tests
             }
             Assert.Contains("title: My Watchlist", s.Run("drawer 0", "item mainList 0"));
             // Signing in elsewhere replaces the token the device saved.
-            new HttpClient().GetStringAsync(s.Server.AppUrl + "MobileApi/LOGIN?u=ann%40example.test&p=secret1").Wait();
+            new HttpClient().PostAsync(s.Server.AppUrl + "MobileApi/LOGIN", new FormUrlEncodedContent(new System.Collections.Generic.Dictionary<string, string> { ["u"] = "ann@example.test", ["p"] = "secret1" })).Wait();
             Assert.Contains("activity: WelcomeActivity", s.Run("restart"));
             Assert.Contains("activity: none", s.Run("back"));
         }
