@@ -87,6 +87,8 @@ Public Class Mapping(Of LeftType, RightType)
     End Sub
 
     Public Overridable Sub CopyRightToLeft(Source As RightType, Destination As LeftType)
+        ' A copy action runs left to right only, so right-to-left copies skip it.
+        If CopyFunc IsNot Nothing Then Return
         LeftSet.Invoke(Destination, RightGet.Invoke(Source))
     End Sub
 

@@ -33,6 +33,13 @@ Public Class TypeMapping(Of LeftType, RightType)
             Dim ls = ExpressionUtils.PropertySetter(Of LeftType)(l)
             Dim r = ExpressionUtils.PropertyGetter(Of RightType)(property1)
             Dim rs = ExpressionUtils.PropertySetter(Of RightType)(r)
+            ' A right property without a setter gets a no-op, so left-to-right copies leave it
+            ' unchanged.
+            Dim rsc As Action(Of RightType, Object) =
+                Sub(t, o)
+                    ' Do nothing
+                End Sub
+            If rs IsNot Nothing Then rsc = rs.Compile()
             ' A left property without a setter gets a no-op, so right-to-left copies leave it
             ' unchanged.
             If ls Is Nothing Then
@@ -40,9 +47,9 @@ Public Class TypeMapping(Of LeftType, RightType)
                     Sub(t, o)
                         ' Do nothing
                     End Sub
-                Mappings.Add(New Mapping(Of LeftType, RightType)(l.Compile, actLs, r.Compile(), rs.Compile()))
+                Mappings.Add(New Mapping(Of LeftType, RightType)(l.Compile, actLs, r.Compile(), rsc))
             Else
-                AddMapping(l.Compile(), ls.Compile(), r.Compile(), rs.Compile())
+                AddMapping(l.Compile(), ls.Compile(), r.Compile(), rsc)
             End If
         Next
         Return Me

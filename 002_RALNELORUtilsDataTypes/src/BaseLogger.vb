@@ -124,7 +124,7 @@ Public MustInherit Class BaseLogger
     If le.Ex IsNot Nothing Then
       sb.Append(le.Ex.Message.ToString)
       sb.Append(SeparatorChar)
-      sb.Append(le.Ex.StackTrace.ToString)
+      sb.Append(le.Ex.StackTrace)
       sb.Append(SeparatorChar)
     Else
       ' Two empty slots keep Data at the same position whether or not an exception is attached.

@@ -10,8 +10,8 @@ Public Interface ILogEvent
     ''' </summary>
     Enum LogTypeEnum
         Debug = 0
-        Warn = 10
-        Info = 20
+        Info = 10
+        Warn = 20
         [Error] = 30
         Fatal = 40
     End Enum

@@ -219,8 +219,8 @@ Public Class Mapping(Of LeftType, RightType)
         Me.RightSet = RightSet
     End Sub
     ''' <summary>
-    ''' In this form, getters and setters stay unset. Only CopyLeftToRight consults CopyFunc, so
-    ''' use it for left-to-right copies only.
+    ''' In this form, getters and setters stay unset. CopyLeftToRight runs CopyFunc and
+    ''' CopyRightToLeft skips it, so use it for left-to-right copies only.
     ''' </summary>
     Public Sub New(ByVal CopyFunc As Action(Of LeftType, RightType))
         Me.CopyFunc = CopyFunc
@@ -249,6 +249,8 @@ Public Class Mapping(Of LeftType, RightType)
         End If
     End Sub
     Public Overridable Sub CopyRightToLeft(ByVal Source As RightType, ByVal Destination As LeftType)
+        ' CopyFunc runs left to right only, so right-to-left copies skip it.
+        If CopyFunc IsNot Nothing Then Return
         LeftSet.Invoke(Destination, RightGet.Invoke(Source))
     End Sub
     Private Function getLeftSet(ByVal leftExpression As Expression(Of Func(Of LeftType, Object))) As Action(Of LeftType, Object)
@@ -326,14 +328,19 @@ Public Class TypeMapping(Of LeftType, RightType)
                 Dim LeftSet As Expression(Of Action(Of LeftType, Object)) = ExpressionUtils.PropertySetter(Of LeftType)(LeftGet)
                 Dim rightGet As Expression(Of Func(Of RightType, Object)) = ExpressionUtils.PropertyGetter(Of RightType)(rProp)
                 Dim rightset As Expression(Of Action(Of RightType, Object)) = ExpressionUtils.PropertySetter(Of RightType)(rightGet)
+                ' A read-only right property becomes a one-way, right-to-left mapping.
+                Dim rSet As New Action(Of RightType, Object)(Sub(t As RightType, o As Object)
+                                                                 ' empty body because there is no right set
+                                                             End Sub)
+                If rightset IsNot Nothing Then rSet = rightset.Compile
                 ' A read-only left property becomes a one-way, left-to-right mapping.
                 If LeftSet Is Nothing Then
                     Dim actset As New Action(Of LeftType, Object)(Sub(t As LeftType, o As Object)
                                                                       ' empty body because their is no left set
                                                                   End Sub)
-                    Mappings.Add(New Mapping(Of LeftType, RightType)(LeftGet.Compile, actset, rightGet.Compile, rightset.Compile))
+                    Mappings.Add(New Mapping(Of LeftType, RightType)(LeftGet.Compile, actset, rightGet.Compile, rSet))
                 Else
-                    AddMapping(LeftGet.Compile, LeftSet.Compile, rightGet.Compile, rightset.Compile)
+                    AddMapping(LeftGet.Compile, LeftSet.Compile, rightGet.Compile, rSet)
                 End If
 
             End If

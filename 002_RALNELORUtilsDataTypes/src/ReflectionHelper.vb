@@ -9,7 +9,7 @@ Public Class ReflectionHelper
         ' returned by FilterAssemblies both change it for all callers.
         mFilterAssembly = New List(Of String)
         mFilterAssembly.Add("Microsoft")
-        mFilterAssembly.Add("mscore")
+        mFilterAssembly.Add("mscorlib")
         mFilterAssembly.Add("xunit")
         mFilterAssembly.Add("System")
     End Sub

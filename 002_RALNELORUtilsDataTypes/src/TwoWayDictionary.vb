@@ -15,8 +15,12 @@ Public Class TwoWayDictionary(Of A, B)
     ''' <remarks></remarks>
     Public Sub Add(left As A, right As B)
         ' Indexer assignment replaces an entry instead of throwing on a duplicate. The older
-        ' pairing is not removed from the other map: Add(1,"a") then Add(1,"b") still leaves
-        ' getLeft("a") returning 1.
+        ' pairing of either value is first dropped from the other map, so Add(1,"a") then
+        ' Add(1,"b") leaves no "a".
+        Dim oldRight As B
+        If mLeft.TryGetValue(left, oldRight) Then mRight.Remove(oldRight)
+        Dim oldLeft As A
+        If mRight.TryGetValue(right, oldLeft) Then mLeft.Remove(oldLeft)
         mLeft(left) = right
         mRight(right) = left
 

@@ -21,12 +21,15 @@ Public Class TimedCache(Of Value)
     Public Sub Add(item As Value, slidingExpires As TimeSpan)
         Me.cache = item
         Me.slidingExpire = slidingExpires
+        ' No fixed cutoff in this form, whatever an earlier add set.
+        Me.AbsoluteExpire = DateTime.MaxValue
         Me.UpdateSliding()
     End Sub
 
     Public Sub Add(item As Value, absoluteExpire As DateTime)
         Me.cache = item
         ' Without a sliding span, Expires equals the fixed time and reads never extend it.
+        Me.slidingExpire = Nothing
         Me.Expires = absoluteExpire
         Me.AbsoluteExpire = absoluteExpire
     End Sub

@@ -16,6 +16,11 @@ Public Class PersonDto
     Public Property Age As Integer
 End Class
 
+Public Class PersonView
+    Public ReadOnly Property Name As String = "view"
+    Public Property Age As Integer
+End Class
+
 Public Class DataMapTests
 
     <Fact>
@@ -41,14 +46,30 @@ Public Class DataMapTests
         Assert.Throws(Of ArgumentNullException)(Function() New RALNELOR.Utils.DataTypes.Mapping(Of Person, PersonDto)(g, s, rg, Nothing))
     End Sub
 
+    <Fact>
+    Public Sub ReadOnlyPropertiesAndCopyActionsMapOneWay()
+        Dim copied As String = Nothing
+        Dim map = New RALNELOR.Utils.DataMap.MappingManager().Map(Of Person, PersonView)().AutoMap().AddCopyAction(Sub(x, v) copied = x.Name)
+        Dim view = map.CreateFrom(New Person With {.Name = "Ann", .Age = 40})
+        Assert.Equal({"view", "Ann", "40"}, {view.Name, copied, view.Age.ToString()})
+        Dim p As New Person
+        map.Copy(New PersonView With {.Age = 7}, p)
+        Assert.Equal({"view", "7"}, {p.Name, p.Age.ToString()})
+        Dim map2 = New RALNELOR.Utils.DataTypes.TypeMapping(Of Person, PersonView)().AutoMap().AddCopyAction(Sub(x, v) copied = x.Name)
+        view = map2.CreateFrom(New Person With {.Name = "Bob", .Age = 41})
+        Assert.Equal({"view", "Bob", "41"}, {view.Name, copied, view.Age.ToString()})
+        map2.Copy(New PersonView With {.Age = 8}, p)
+        Assert.Equal({"view", "8"}, {p.Name, p.Age.ToString()})
+    End Sub
+
 End Class
 
 Public Class DataTypesTests
 
     Private Class NamedLog
         Inherits MemoryLogger
-        Public Function Line(logName As String) As String
-            Return LogEventToString(logName, New LogEvent("m", ILogEvent.LogTypeEnum.Info))
+        Public Function Line(logName As String, Optional ex As Exception = Nothing) As String
+            Return LogEventToString(logName, New LogEvent("m", ILogEvent.LogTypeEnum.Info, ex))
         End Function
     End Class
 
@@ -69,8 +90,12 @@ Public Class DataTypesTests
         d.Add(1, "one")
         Assert.Equal("one", d.getRight(1))
         Assert.Equal(1, d.getLeft("one"))
-        d.RemoveRight("one")
+        d.Add(1, "uno")
+        Assert.False(d.containsRight("one"))
+        d.Add(2, "uno")
         Assert.False(d.containsLeft(1))
+        d.RemoveRight("uno")
+        Assert.False(d.containsLeft(2))
     End Sub
 
     <Fact>
@@ -95,11 +120,13 @@ Public Class DataTypesTests
         log.Info("one") : log.Warn("two") : log.Error("three", New Exception("x"))
         Assert.Equal({"two", "three"}, log.Events().Select(Function(e) e.Message).ToArray())
         Assert.Equal("app", log.Events().First().LogName)
+        Assert.Equal({"two", "three"}, log.Events().Where(Function(e) e.LogType >= ILogEvent.LogTypeEnum.Info).Select(Function(e) e.Message).ToArray())
     End Sub
 
     <Fact>
     Public Sub LogLineCarriesTheLogNamePassedIn()
         Assert.StartsWith("orders" & Environment.NewLine, New NamedLog().Line("orders"))
+        Assert.Contains("x" & Environment.NewLine, New NamedLog().Line("orders", New Exception("x")))
     End Sub
 
     <Fact>
@@ -127,6 +154,8 @@ Public Class CacheTests
         Assert.False(c.TryGetValue("old", v))
         Assert.False(c.TryGetValue("missing", v))
         Dim one As New TimedCache(Of Integer)
+        Assert.False(one.TryGetValue(v))
+        one.Add(8, DateTime.Now.AddSeconds(-1))
         Assert.False(one.TryGetValue(v))
         one.Add(9, TimeSpan.FromMinutes(1))
         Assert.True(one.TryGetValue(v))
@@ -171,6 +200,18 @@ Public Class CacheTests
         c.Add("c", 30)
         Assert.Equal({"c", "a"}, c.Keys().ToArray())
         Assert.Equal(30, c.GetValue("c"))
+        Dim mru As New MRUKeyCache(Of Integer, Integer)(50)
+        Dim reader = Task.Run(Sub()
+                                  For i = 0 To 500000
+                                      mru.GetValue(i Mod 100)
+                                  Next
+                              End Sub)
+        For i = 0 To 500000
+            mru.Add(i Mod 100, i)
+        Next
+        reader.Wait()
+        Assert.Equal(50, mru.Keys().Count())
+        Assert.All(mru.Keys(), Sub(k) Assert.True(mru.Exists(k)))
     End Sub
 
 End Class

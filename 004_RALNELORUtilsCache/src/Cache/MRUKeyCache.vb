@@ -63,9 +63,11 @@ Namespace Cache
         Public Function GetItems() As Dictionary(Of KEY, VALUE)
             '' Lets make a copy
             Dim res = New Dictionary(Of KEY, VALUE)
-            For Each k In mCache.Keys
-                res.Add(k, mCache(k).Value)
-            Next
+            SyncLock mCache
+                For Each k In mCache.Keys
+                    res.Add(k, mCache(k).Value)
+                Next
+            End SyncLock
             Return res
         End Function
 
@@ -105,13 +107,13 @@ Namespace Cache
             If key Is Nothing Then
                 Throw New ArgumentException("Key cannot be null", "key")
             End If
-            '' Check cache size....
-            If Me.mCache.Count >= Me.MaxCacheSize AndAlso Not Me.mCache.ContainsKey(key) Then
-                ' Eviction happens before the insert, so the count stays at MaxCacheSize after the
-                ' new entry is added.
-                TrimCacheSize()
-            End If
             SyncLock Me.mCache
+                '' Check cache size....
+                If Me.mCache.Count >= Me.MaxCacheSize AndAlso Not Me.mCache.ContainsKey(key) Then
+                    ' Eviction happens before the insert, so the count stays at MaxCacheSize after the
+                    ' new entry is added.
+                    TrimCacheSize()
+                End If
                 If Not mCache.ContainsKey(key) Then
                     Dim entry As New CacheEntry(Of KEY, VALUE)
                     ' A new key starts as the most recently used.
@@ -174,7 +176,7 @@ Namespace Cache
         ''' A missing key returns the default of VALUE; a hit counts as a use.
         ''' </summary>
         Public Function GetValue(key As KEY) As VALUE Implements ICacheContainer(Of KEY, VALUE).Value
-            SyncLock mruList
+            SyncLock mCache
                 Dim entry As CacheEntry(Of KEY, VALUE) = Nothing
                 If mCache.TryGetValue(key, entry) Then
                     MoveToFront(entry)
