@@ -99,7 +99,9 @@ namespace StandIn
                     break;
                 case "type":
                     var text = Find<TextView>(top, Arg(0));
-                    Act(() => { text.RequestFocus(); text.Text = args.Length > 1 ? args[1] : ""; });
+                    var typed = args.Length > 1 ? args[1] : "";
+                    // Key by key, as a keyboard types: each key changes the text once.
+                    Act(() => { text.RequestFocus(); for (var i = typed.Length == 0 ? 0 : 1; i <= typed.Length; i++) text.Text = typed.Substring(0, i); });
                     break;
                 case "key":
                     var target = Find<View>(top, Arg(0));

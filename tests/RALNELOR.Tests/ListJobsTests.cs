@@ -76,6 +76,10 @@ namespace RALNELOR.Tests
             Assert.Contains("wsList ListView 12 rows", screen);
             Assert.Contains("wsList ListView 20 rows", s.Run("menu Scan"));
             Assert.Contains("wsList ListView 12 rows", s.Run("menu Scan"));
+            // Paged down, toggling the scan on and refreshing load from the first page again.
+            Assert.Contains("wsList ListView 30 rows", s.Run("menu Scan", "scroll wsList"));
+            Assert.Contains("wsList ListView 12 rows", s.Run("menu Scan"));
+            Assert.Contains("wsList ListView 20 rows", s.Run("tap filterSelect", "item mainList 3", "scroll wsList", "tap refreshButton"));
             screen = s.Run("tap filterSelect", "item mainList 0", "item wsList 2");
             Assert.Contains("picturechartviewpager ViewPager page 2 of 18", screen);
         }

@@ -174,6 +174,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		public void onAddSymbolClicked()
 		{
 			var root = this.RootActivity();
+			// An empty list has no symbol to add.
+			if (adapter.activePage >= this.ActiveList.Symbols.Count)
+				return;
 
 			var dialog = new AddSymbolToWatchlistDialog(this.ActiveList.Symbols[adapter.activePage], root);
 			dialog.show();
@@ -478,18 +481,17 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			{
 				return;
 			}
-			try
+			this.Activity.RunOnUiThread(() =>
 			{
-				this.Activity.RunOnUiThread(() =>
+				// Caught on the UI thread, where SetImageBitmap runs, and not around the post.
+				try
 				{
 					iv.SetImageBitmap(img);
-
-				});
-			}
-
-			catch (Exception ex)
-			{
-			}
+				}
+				catch (Exception ex)
+				{
+				}
+			});
 
 		}
 

@@ -73,10 +73,10 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			svc = new SymbolSearchService();
 			cts = new CancellationTokenSource();
 
-			// Only the target mode is restored; AddToList is not saved, so after recreation it is
-			// null.
+			// The target mode and the list to add to are restored after recreation.
 			if (null != savedInstanceState)
 			{
+				AddToList = JsonConvert.DeserializeObject<ListData>(savedInstanceState.GetString("AddToList"));
                 var target = savedInstanceState.GetString("SearchTarget");
                             if (!string.IsNullOrEmpty(target))
                 {
@@ -92,6 +92,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
         public override void OnSaveInstanceState(Bundle outState)
         {
             outState.PutString("SearchTarget", searchTarget.ToString());
+            outState.PutString("AddToList", JsonConvert.SerializeObject(AddToList));
             base.OnSaveInstanceState(outState);
 
         }
@@ -206,18 +207,19 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		}
 
         /// <summary>
-        /// Cancels any download still running on the shared WebClient before starting a new one.
-        /// Any failure becomes an empty result carrying the error text, so callers always get a
-        /// non-null object.
+        /// Each search downloads on a WebClient of its own and cancels the download of the search
+        /// before it; a search that a newer one has replaced returns null. Any failure becomes an
+        /// empty result carrying the error text.
         /// </summary>
         async Task<JSONServiceResponse<List<SymbolDataJsonReturn>>> searchString()
         {
-            wc.CancelAsync();
+            var client = new System.Net.WebClient();
+            Interlocked.Exchange(ref wc, client).CancelAsync();
             try
             {
                 var uri = new Uri(makeURL());
-                var data = JsonConvert.DeserializeObject<JSONServiceResponse<List<SymbolDataJsonReturn>>>(await wc.DownloadStringTaskAsync(uri));
-                return data;
+                var data = JsonConvert.DeserializeObject<JSONServiceResponse<List<SymbolDataJsonReturn>>>(await client.DownloadStringTaskAsync(uri));
+                return wc == client ? data : null;
             }
             catch (Exception ex)
             {
@@ -242,7 +244,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 if(!cts.IsCancellationRequested)
                 {
                     var results = await searchString();
-                    Activity.RunOnUiThread(() =>
+                    Activity?.RunOnUiThread(() =>
                     {
                         showSearchResults(results);
                     });

@@ -206,6 +206,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		private async void RefreshButton_Click(object sender, EventArgs e)
 		{
 			ScanDate.Text = "Scanning...";
+			// A refresh restarts paging from the first page.
+			ActiveList.page = 1;
 			await loadData(ActiveList);
 		}
 
@@ -273,16 +275,16 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			RALNELOR.Mobile.Legacy.JSONServiceResponse<List<RALNELOR.Mobile.Legacy.SymbolDataJsonReturn>> response = null;
 
 			// Must pick the same service as loadData for each mode, or later pages would come from
-			// a different source than page one.
-			switch (ActiveList.mode)
+			// a different source than page one; so the mode is compared case-insensitively, too.
+			switch (ActiveList.mode.ToUpper())
 			{
-				case "List":
+				case "LIST":
 					response = await RemoteLists.ListDataAsync(ld, this.RootActivity().netWorkOffline, filter);
 					break;
-				case "WatchList":
+				case "WATCHLIST":
 					response = await RemoteLists.ListDataAsync(ld, this.RootActivity().netWorkOffline, filter);
 					break;
-				case "Scan":
+				case "SCAN":
 					response = await RemoteLists.EasyScanDataAsync(ld, this.RootActivity().netWorkOffline);
 					break;
 				default:
@@ -317,7 +319,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			{
 				RALNELOR.Mobile.Legacy.JSONServiceResponse<List<RALNELOR.Mobile.Legacy.SymbolDataJsonReturn>> response = null;
 
-				// Compared case-insensitively here, unlike the exact-case switch in loadNewPage.
+				// Compared case-insensitively, as in loadNewPage.
 				var listMode = ActiveList.mode.ToUpper();
 
 				if (listMode == "LIST" || listMode == "WATCHLIST")
@@ -513,6 +515,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			}
 			else
 			{
+				// The filtered or unfiltered rows load from the first page.
+				ActiveList.page = 1;
 				await loadData(ActiveList);
 			}
 		}
@@ -523,10 +527,18 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			this.RootActivity().showFragment(new SymbolSearchFragment(ActiveList));
 		}
 
+		public override void OnResume()
+		{
+			// Paused without being stopped, OnStart doesn't run again: the loop starts here.
+			if (_cancelSource?.IsCancellationRequested == true)
+				startBGTask();
+			base.OnResume();
+		}
+
 		public override void OnPause()
 		{
-			// Stops the refresh loop when the screen loses focus; OnStart makes a new source when
-			// it comes back.
+			// Stops the refresh loop when the screen loses focus; OnStart, or OnResume after a
+			// pause alone, makes a new source when it comes back.
 			_cancelSource.Cancel();
 			base.OnPause();
 		}
