@@ -1,5 +1,9 @@
 using System;
+using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
+using System.Net.Http;
+using System.Threading;
 using RALNELOR.Stubs.Server;
 using StandIn;
 
@@ -51,5 +55,34 @@ namespace RALNELOR.Tests
             Server.Dispose();
             try { Directory.Delete(data, true); } catch (IOException) { }
         }
+    }
+
+    /// <summary>Counts the HTTP requests this process sends whose path and query hold the given text.</summary>
+    sealed class RequestCounter : IObserver<DiagnosticListener>, IObserver<KeyValuePair<string, object>>, IDisposable
+    {
+        public int Count;
+        readonly string text;
+        readonly List<IDisposable> subscriptions = new List<IDisposable>();
+
+        public RequestCounter(string text)
+        {
+            this.text = text;
+            subscriptions.Add(DiagnosticListener.AllListeners.Subscribe(this));
+        }
+
+        public void OnNext(DiagnosticListener l)
+        {
+            if (l.Name == "HttpHandlerDiagnosticListener") lock (subscriptions) subscriptions.Add(l.Subscribe(this, n => n == "System.Net.Http.Request"));
+        }
+
+        public void OnNext(KeyValuePair<string, object> e)
+        {
+            var request = e.Value.GetType().GetProperty("Request").GetValue(e.Value) as HttpRequestMessage;
+            if (request.RequestUri.PathAndQuery.Contains(text)) Interlocked.Increment(ref Count);
+        }
+
+        public void OnCompleted() { }
+        public void OnError(Exception error) { }
+        public void Dispose() { lock (subscriptions) subscriptions.ForEach(x => x.Dispose()); }
     }
 }

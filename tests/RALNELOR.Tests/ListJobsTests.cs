@@ -1,7 +1,4 @@
 using System;
-using System.Collections.Generic;
-using System.Diagnostics;
-using System.Net.Http;
 using System.Threading;
 
 namespace RALNELOR.Tests
@@ -124,7 +121,7 @@ namespace RALNELOR.Tests
         public void Visible_rows_refresh_every_5_s_by_one_loop_after_a_pause_and_resume()
         {
             using var s = new AppSession();
-            using var requests = new SymbolDataRequests();
+            using var requests = new RequestCounter("service=SYMBOLDATA");
             s.SignUp();
             var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "pause", "wait 6000");
             // Counted from just after a refresh, for less than two periods: one loop refreshes once more, a second loop adds its own.
@@ -134,30 +131,6 @@ namespace RALNELOR.Tests
             var after = s.Run("wait 8000");
             Assert.Equal(1, requests.Count);
             Assert.NotEqual(before.Split("rtDate")[1], after.Split("rtDate")[1]);
-        }
-
-        /// <summary>Counts the HTTP requests this process sends for the symbol data (the visible rows' prices).</summary>
-        sealed class SymbolDataRequests : IObserver<DiagnosticListener>, IObserver<KeyValuePair<string, object>>, IDisposable
-        {
-            public int Count;
-            readonly List<IDisposable> subscriptions = new List<IDisposable>();
-
-            public SymbolDataRequests() => subscriptions.Add(DiagnosticListener.AllListeners.Subscribe(this));
-
-            public void OnNext(DiagnosticListener l)
-            {
-                if (l.Name == "HttpHandlerDiagnosticListener") lock (subscriptions) subscriptions.Add(l.Subscribe(this, n => n == "System.Net.Http.Request"));
-            }
-
-            public void OnNext(KeyValuePair<string, object> e)
-            {
-                var request = e.Value.GetType().GetProperty("Request").GetValue(e.Value) as HttpRequestMessage;
-                if (request.RequestUri.Query.Contains("service=SYMBOLDATA")) Interlocked.Increment(ref Count);
-            }
-
-            public void OnCompleted() { }
-            public void OnError(Exception error) { }
-            public void Dispose() { lock (subscriptions) subscriptions.ForEach(x => x.Dispose()); }
         }
     }
 }

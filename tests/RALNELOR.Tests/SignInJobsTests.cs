@@ -1,4 +1,3 @@
-using System.Diagnostics.Tracing;
 using System.IO;
 using System.Linq;
 using System.Net.Http;
@@ -116,25 +115,6 @@ namespace RALNELOR.Tests
             s.SignUp();
             var log = File.ReadAllText(Path.Combine(s.DataFolder, "device.log"));
             Assert.Matches("token " + token + " tags [1-9][0-9]*\\s+\\S+ D/MyFirebaseIIDService: Successful registration of ID \\w+", log);
-        }
-
-        // Counts the HTTP requests this process starts whose path holds the given text.
-        sealed class RequestCounter : EventListener
-        {
-            readonly string text;
-            public int Count;
-
-            public RequestCounter(string text) { this.text = text; }
-
-            protected override void OnEventSourceCreated(EventSource source)
-            {
-                if (source.Name == "System.Net.Http") EnableEvents(source, EventLevel.Informational);
-            }
-
-            protected override void OnEventWritten(EventWrittenEventArgs e)
-            {
-                if (e.EventName == "RequestStart" && text != null && e.Payload.Any(p => p is string path && path.Contains(text))) Interlocked.Increment(ref Count);
-            }
         }
 
         [Fact]
