@@ -123,8 +123,9 @@ namespace RALNELOR.Tests
             using var s = new AppSession();
             using var requests = new RequestCounter("service=SYMBOLDATA");
             s.SignUp();
-            var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "pause", "wait 6000");
-            // Counted from just after a refresh, for less than two periods: one loop refreshes once more, a second loop adds its own.
+            var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "pause", "wait 7500");
+            // Read midway between the restarted loop's refreshes (5 and 10 s after the pause), then counted from just after a
+            // refresh, for less than two periods: one loop refreshes once more, a second loop adds its own.
             var seen = Volatile.Read(ref requests.Count);
             for (int i = 0; i < 600 && Volatile.Read(ref requests.Count) == seen; i++) Thread.Sleep(10);
             Interlocked.Exchange(ref requests.Count, 0);
