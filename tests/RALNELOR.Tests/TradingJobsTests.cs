@@ -9,11 +9,12 @@ namespace RALNELOR.Tests
         const string Accounts = "Account Spinner selected 0 \"Simulated Trading\" of: Simulated Trading | Brokerage Account";
 
         // The socket's answers come on its own thread, which the device does not wait for: the ticket
-        // is opened (from the drawer) until the accounts are there, and a screen is waited for until
+        // is opened (from the drawer) until the accounts are there (on a busy machine the socket's sign-in
+        // has taken over 20 s), about 40 s at most, and a screen is waited for until
         // it shows the text, 250 ms a time, about 20 s at most.
         static string OpenTicket(AppSession s)
         {
-            for (int i = 0; i < 80 && !s.Run("drawer 8").Contains(Accounts); i++)
+            for (int i = 0; i < 160 && !s.Run("drawer 8").Contains(Accounts); i++)
                 s.Run("back", "wait 250");
             return s.Screen;
         }
