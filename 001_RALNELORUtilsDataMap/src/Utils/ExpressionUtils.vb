@@ -41,7 +41,7 @@ Namespace Utils
 
             Dim parameterX = Expression.Parameter(currentProperty.DeclaringType, "x") '  (x)
             Dim parameterY = Expression.Parameter(GetType(DataType), "y") '  (y)
-            Dim expression1 As MethodCallExpression = Nothing
+            Dim setterCall As MethodCallExpression = Nothing
             'if the mapping is not a direct property
             Dim endProperty As Expression = Nothing
             ' For the example, the loop builds x.Order.Customer and currentProperty ends as Name,
@@ -67,19 +67,19 @@ Namespace Utils
                     Dim convExp = Expression.Convert(parameterY, currentProperty.PropertyType)
                     ' No chain means a direct property, so the setter is called on x itself.
                     If endProperty Is Nothing Then
-                        expression1 = Expression.Call(parameterX, currentProperty.SetMethod, New Expression() {convExp})
+                        setterCall = Expression.Call(parameterX, currentProperty.SetMethod, New Expression() {convExp})
                     Else
-                        expression1 = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {convExp})
+                        setterCall = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {convExp})
                     End If
-                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(expression1, New ParameterExpression() {parameterX, parameterY})
+                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
                     Return lambSetter
                 Else
                     If endProperty Is Nothing Then
-                        expression1 = Expression.Call(parameterX, currentProperty.SetMethod, New Expression() {parameterY})
+                        setterCall = Expression.Call(parameterX, currentProperty.SetMethod, New Expression() {parameterY})
                     Else
-                        expression1 = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {parameterY})
+                        setterCall = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {parameterY})
                     End If
-                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(expression1, New ParameterExpression() {parameterX, parameterY})
+                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
                     Return lambSetter
                 End If
             End If
