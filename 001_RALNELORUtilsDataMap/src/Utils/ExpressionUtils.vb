@@ -71,16 +71,14 @@ Namespace Utils
                     Else
                         setterCall = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {convExp})
                     End If
-                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
-                    Return lambSetter
+                    Return Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
                 Else
                     If endProperty Is Nothing Then
                         setterCall = Expression.Call(parameterX, currentProperty.SetMethod, New Expression() {parameterY})
                     Else
                         setterCall = Expression.Call(endProperty, currentProperty.SetMethod, New Expression() {parameterY})
                     End If
-                    Dim lambSetter = Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
-                    Return lambSetter
+                    Return Expression.Lambda(Of Action(Of ClassType, DataType))(setterCall, New ParameterExpression() {parameterX, parameterY})
                 End If
             End If
             ' Reached when the final property has no setter; callers treat Nothing as read-only.
@@ -107,8 +105,7 @@ Namespace Utils
             If [Property].PropertyType IsNot GetType(DataType) Then
                 memExp = Expression.Convert(memExp, GetType(DataType))
             End If
-            Dim getLamb = Expression.Lambda(Of Func(Of ClassType, DataType))(memExp, New ParameterExpression() {parameterX})
-            Return getLamb
+            Return Expression.Lambda(Of Func(Of ClassType, DataType))(memExp, New ParameterExpression() {parameterX})
         End Function
 
         Public Shared Function PropertyGetter(Of ClassType)([Property] As System.Reflection.PropertyInfo) As Expression(Of Func(Of ClassType, Object))
