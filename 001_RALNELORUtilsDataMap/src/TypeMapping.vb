@@ -25,31 +25,31 @@ Public Class TypeMapping(Of LeftType, RightType)
         Dim properties = GetType(LeftType).GetRuntimeProperties.ToArray
         Dim rightClassType = GetType(RightType)
         For x = 0 To properties.Length - 1
-            Dim property1 = rightClassType.GetRuntimeProperty(properties(x).Name)
-            If property1 Is Nothing OrElse Not property1.PropertyType.Is(properties(x).PropertyType) Then Continue For
+            Dim rightProperty = rightClassType.GetRuntimeProperty(properties(x).Name)
+            If rightProperty Is Nothing OrElse Not rightProperty.PropertyType.Is(properties(x).PropertyType) Then Continue For
             ' The Object-typed getter wraps value-type properties in a Convert node, which
             ' PropertyName unwraps so the setter lookup still finds the property.
-            Dim l = ExpressionUtils.PropertyGetter(Of LeftType)(properties(x))
-            Dim ls = ExpressionUtils.PropertySetter(Of LeftType)(l)
-            Dim r = ExpressionUtils.PropertyGetter(Of RightType)(property1)
-            Dim rs = ExpressionUtils.PropertySetter(Of RightType)(r)
+            Dim leftGet = ExpressionUtils.PropertyGetter(Of LeftType)(properties(x))
+            Dim leftSet = ExpressionUtils.PropertySetter(Of LeftType)(leftGet)
+            Dim rightGet = ExpressionUtils.PropertyGetter(Of RightType)(rightProperty)
+            Dim rightSet = ExpressionUtils.PropertySetter(Of RightType)(rightGet)
             ' A right property without a setter gets a no-op, so left-to-right copies leave it
             ' unchanged.
-            Dim rsc As Action(Of RightType, Object) =
+            Dim rightSetAction As Action(Of RightType, Object) =
                 Sub(t, o)
                     ' Do nothing
                 End Sub
-            If rs IsNot Nothing Then rsc = rs.Compile()
+            If rightSet IsNot Nothing Then rightSetAction = rightSet.Compile()
             ' A left property without a setter gets a no-op, so right-to-left copies leave it
             ' unchanged.
-            If ls Is Nothing Then
-                Dim actLs As Action(Of LeftType, Object) =
+            If leftSet Is Nothing Then
+                Dim leftSetAction As Action(Of LeftType, Object) =
                     Sub(t, o)
                         ' Do nothing
                     End Sub
-                Mappings.Add(New Mapping(Of LeftType, RightType)(l.Compile, actLs, r.Compile(), rsc))
+                Mappings.Add(New Mapping(Of LeftType, RightType)(leftGet.Compile, leftSetAction, rightGet.Compile(), rightSetAction))
             Else
-                AddMapping(l.Compile(), ls.Compile(), r.Compile(), rsc)
+                AddMapping(leftGet.Compile(), leftSet.Compile(), rightGet.Compile(), rightSetAction)
             End If
         Next
         Return Me
