@@ -75,11 +75,11 @@ Public Class ExpressionUtils
             ' the property type, so a value of the wrong type fails when the setter is
             ' invoked, not while it is built.
             If Prop.PropertyType IsNot GetType(DataType) Then
-                Dim ut = Expression.Convert(y, Prop.PropertyType)
+                Dim convertedValue = Expression.Convert(y, Prop.PropertyType)
                 If mbe Is Nothing Then
-                    innerBind = Expression.[Call](x, Prop.SetMethod, New System.Linq.Expressions.Expression() {ut})
+                    innerBind = Expression.[Call](x, Prop.SetMethod, New System.Linq.Expressions.Expression() {convertedValue})
                 Else
-                    innerBind = Expression.[Call](mbe, Prop.SetMethod, New Expression() {ut})
+                    innerBind = Expression.[Call](mbe, Prop.SetMethod, New Expression() {convertedValue})
                 End If
                 ' The parameter order {x, y} must match Action(Of ClassType, DataType).
                 Return Expression.Lambda(Of Action(Of ClassType, DataType))(innerBind, New System.Linq.Expressions.ParameterExpression() {x, y})
@@ -121,14 +121,14 @@ Public Class ExpressionUtils
         End If
 
         Dim x = Expression.Parameter([Property].DeclaringType, "x")
-        Dim ut As MemberExpression = Expression.[Property](x, [Property])
+        Dim propertyAccess As MemberExpression = Expression.[Property](x, [Property])
         ' An Integer property cannot be the body of a lambda returning Object without Convert,
         ' and Expression.Lambda would throw. Convert boxes the value.
         If [Property].PropertyType IsNot GetType(DataType) Then
-            Return Expression.Lambda(Of Func(Of ClassType, DataType))(Expression.Convert(ut, GetType(DataType)), New ParameterExpression() {x})
+            Return Expression.Lambda(Of Func(Of ClassType, DataType))(Expression.Convert(propertyAccess, GetType(DataType)), New ParameterExpression() {x})
         Else
 
-            Return Expression.Lambda(Of Func(Of ClassType, DataType))(ut, New ParameterExpression() {x})
+            Return Expression.Lambda(Of Func(Of ClassType, DataType))(propertyAccess, New ParameterExpression() {x})
 
         End If
 
