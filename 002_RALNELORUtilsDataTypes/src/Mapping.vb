@@ -60,7 +60,7 @@ Public Class ExpressionUtils
             mbe = System.Linq.Expressions.Expression.[Property](x, Prop)
             For i = 1 To names.Length - 2 Step 1
                 Prop = Prop.PropertyType.GetRuntimeProperty(names(i))
-                mbe = System.Linq.Expressions.Expression.[Property](DirectCast(mbe, Expression), Prop)
+                mbe = System.Linq.Expressions.Expression.[Property](mbe, Prop)
             Next
             Prop = Prop.PropertyType.GetRuntimeProperty(names(names.Length - 1))
         End If
