@@ -329,18 +329,18 @@ Public Class TypeMapping(Of LeftType, RightType)
                 Dim rightGet As Expression(Of Func(Of RightType, Object)) = ExpressionUtils.PropertyGetter(Of RightType)(rProp)
                 Dim rightset As Expression(Of Action(Of RightType, Object)) = ExpressionUtils.PropertySetter(Of RightType)(rightGet)
                 ' A read-only right property becomes a one-way, right-to-left mapping.
-                Dim rSet As New Action(Of RightType, Object)(Sub(t As RightType, o As Object)
-                                                                 ' empty body because there is no right set
-                                                             End Sub)
-                If rightset IsNot Nothing Then rSet = rightset.Compile
+                Dim rightSetAction As New Action(Of RightType, Object)(Sub(t As RightType, o As Object)
+                                                                           ' empty body because there is no right set
+                                                                       End Sub)
+                If rightset IsNot Nothing Then rightSetAction = rightset.Compile
                 ' A read-only left property becomes a one-way, left-to-right mapping.
                 If LeftSet Is Nothing Then
-                    Dim actset As New Action(Of LeftType, Object)(Sub(t As LeftType, o As Object)
-                                                                      ' empty body because their is no left set
-                                                                  End Sub)
-                    Mappings.Add(New Mapping(Of LeftType, RightType)(LeftGet.Compile, actset, rightGet.Compile, rSet))
+                    Dim leftSetAction As New Action(Of LeftType, Object)(Sub(t As LeftType, o As Object)
+                                                                             ' empty body because their is no left set
+                                                                         End Sub)
+                    Mappings.Add(New Mapping(Of LeftType, RightType)(LeftGet.Compile, leftSetAction, rightGet.Compile, rightSetAction))
                 Else
-                    AddMapping(LeftGet.Compile, LeftSet.Compile, rightGet.Compile, rSet)
+                    AddMapping(LeftGet.Compile, LeftSet.Compile, rightGet.Compile, rightSetAction)
                 End If
 
             End If
