@@ -114,15 +114,15 @@ Public Class LogEvent
   ''' stack trace.
   ''' </summary>
   Public Overrides Function ToString() As String
-    Dim stracktrace As String = ""
+    Dim exceptionText As String = ""
     If Ex IsNot Nothing Then
-      stracktrace = Ex.ToString
+      exceptionText = Ex.ToString
     End If
-    Dim logN As String = String.Empty
+    Dim namePrefix As String = String.Empty
     If Not String.IsNullOrEmpty(LogName) Then
-      logN = LogName & " "
+      namePrefix = LogName & " "
     End If
-    Return String.Format("{0}[{1}] {2} {3} {4} {5}", logN, EventDate.ToString("G"), LogType.ToString, Me.Message, Me.Data, stracktrace)
+    Return String.Format("{0}[{1}] {2} {3} {4} {5}", namePrefix, EventDate.ToString("G"), LogType.ToString, Me.Message, Me.Data, exceptionText)
   End Function
 
 End Class
