@@ -69,11 +69,11 @@ Public Class MemoryLogger
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function ToString() As String
-        Dim l As New StringBuilder()
+        Dim sb As New StringBuilder()
         For Each le In mLogEvents
-            l.AppendLine(le.ToString())
+            sb.AppendLine(le.ToString())
         Next
-        Return l.ToString()
+        Return sb.ToString()
     End Function
 
     ''' <summary>
