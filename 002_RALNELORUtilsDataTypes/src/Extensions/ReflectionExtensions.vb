@@ -12,8 +12,8 @@ Public Module ReflectionExtensions
   Function [Is](ByVal ObjectType As Type, ByVal Type As Type) As Boolean
     If Type Is Nothing Then Throw New ArgumentNullException("Type")
     If ObjectType Is Nothing Then Return False
-    Dim tis As IEnumerable(Of Type) = ObjectType.GetTypeInfo.ImplementedInterfaces
-    Return ObjectType Is Type OrElse tis.Any(Function(row) row Is Type) OrElse (ObjectType.GetTypeInfo.BaseType IsNot Nothing AndAlso [Is](ObjectType.GetTypeInfo.BaseType, Type))
+    Dim interfaces As IEnumerable(Of Type) = ObjectType.GetTypeInfo.ImplementedInterfaces
+    Return ObjectType Is Type OrElse interfaces.Any(Function(row) row Is Type) OrElse (ObjectType.GetTypeInfo.BaseType IsNot Nothing AndAlso [Is](ObjectType.GetTypeInfo.BaseType, Type))
   End Function
 
   ''' <summary>
@@ -40,8 +40,8 @@ Public Module ReflectionExtensions
     ' A Nothing obj throws here instead of returning False.
     Dim oType As Type = obj.GetType
     If oType Is Nothing Then Return False
-    Dim tis As IEnumerable(Of Type) = oType.GetTypeInfo.ImplementedInterfaces
-    Return oType Is Type OrElse tis.Any(Function(row) row Is Type) OrElse (oType.GetTypeInfo.BaseType IsNot Nothing AndAlso [Is](oType.GetTypeInfo.BaseType, Type))
+    Dim interfaces As IEnumerable(Of Type) = oType.GetTypeInfo.ImplementedInterfaces
+    Return oType Is Type OrElse interfaces.Any(Function(row) row Is Type) OrElse (oType.GetTypeInfo.BaseType IsNot Nothing AndAlso [Is](oType.GetTypeInfo.BaseType, Type))
   End Function
 
   <System.Runtime.CompilerServices.Extension()>
