@@ -94,7 +94,7 @@ Public Class Bag(Of T)
         Return Items.Keys.GetEnumerator
     End Function
 
-    Private Function GetEnumerator2() As IEnumerator Implements IEnumerable.GetEnumerator
+    Private Function IEnumerable_GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         Return GetEnumerator1()
     End Function
 
