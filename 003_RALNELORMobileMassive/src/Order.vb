@@ -265,7 +265,7 @@ Public Class Order
     ''' </summary>
     Public Sub CopyFrom(aOrder As Order)
 
-        If CType(aOrder.OrdrType, OrderTypeEnum) = OrderTypeEnum.Market AndAlso OrdrType <> OrderTypeEnum.Market Then
+        If aOrder.OrdrType = OrderTypeEnum.Market AndAlso OrdrType <> OrderTypeEnum.Market Then
             aOrder = aOrder
         End If
 
@@ -1053,8 +1053,7 @@ Public Class Order
     End Sub
 
     Public Function ToSaveString() As String
-        Dim lTempElementToString = ToSaveXML().ToString
-        Return lTempElementToString
+        Return ToSaveXML().ToString
     End Function
 
     Public Function ToSaveXML() As XElement

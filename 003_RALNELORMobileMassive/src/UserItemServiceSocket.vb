@@ -22,8 +22,7 @@ Public Class UserItemServiceSocket
     ''' client, so HandleTypes is the only filter on what gets parsed here.
     ''' </summary>
     Public Function Handle(mainType As Byte, subType As Byte, bytes As Byte(), client As IPacketSender) As Boolean Implements IPacketHandler.Handle
-        Dim pack = New RequestResultPacket(bytes)
-        Return HandleRequestResult(pack)
+        Return HandleRequestResult(New RequestResultPacket(bytes))
     End Function
 
     ''' <summary>

@@ -72,7 +72,7 @@ Namespace Socket.Packets
                     ' Nothing and an empty array both go out as length 0, and both come back as
                     ' Nothing.
                     If Data IsNot Nothing AndAlso Data.Length > 0 Then
-                        bw.Write(CInt(Data.Length)) 'len
+                        bw.Write(Data.Length) 'len
                         If Data.Length > 0 Then bw.Write(Data)
                     Else
                         bw.Write(CInt(0))

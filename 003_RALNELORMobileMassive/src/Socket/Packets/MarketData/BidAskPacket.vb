@@ -42,7 +42,7 @@ Namespace Socket.Packets.MarketData
                     ElseIf Options.HasFlag(CompressionOptions.AskInt100) Then
                         tmpBid.Ask = CDec(BR.ReadUInt32) * 0.01D
                     Else
-                        tmpBid.Ask = CDec(BR.ReadDecimal)
+                        tmpBid.Ask = BR.ReadDecimal
                     End If
 
                     If Options.HasFlag(CompressionOptions.BidShort100) Then
@@ -50,7 +50,7 @@ Namespace Socket.Packets.MarketData
                     ElseIf Options.HasFlag(CompressionOptions.BidInt100) Then
                         tmpBid.Bid = CDec(BR.ReadUInt32) * 0.01D
                     Else
-                        tmpBid.Bid = CDec(BR.ReadDecimal)
+                        tmpBid.Bid = BR.ReadDecimal
                     End If
 
                     If Options.HasFlag(CompressionOptions.SizeShort) Then
@@ -130,7 +130,7 @@ Namespace Socket.Packets.MarketData
                     If options.HasFlag(CompressionOptions.StockIDShort) Then
                         bw.Write(CType(Me.BidAsk.SymbolID, UShort))
                     Else
-                        bw.Write(CType(Me.BidAsk.SymbolID, Integer))
+                        bw.Write(Me.BidAsk.SymbolID)
                     End If
 
                     ' Ask is written before Bid to match the reader.
