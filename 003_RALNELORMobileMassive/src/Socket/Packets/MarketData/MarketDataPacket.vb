@@ -81,7 +81,7 @@ Namespace Socket.Packets.MarketData
             ElseIf Options.HasFlag(CompressionOptions.ValueInt100) Then
                 Value = CDec(br.ReadUInt32) * 0.01D
             Else
-                Value = CDec(br.ReadDecimal)
+                Value = br.ReadDecimal
             End If
             bats = br.ReadBoolean
             ' Only the ticks are sent, so the Date's Kind is lost.
@@ -97,8 +97,8 @@ Namespace Socket.Packets.MarketData
             End If
             ' Item2 must be the price times 100 to match the reader's 0.01D scale. For example,
             ' 12.34 goes out as 1234 in 2 bytes rather than a 16-byte Decimal.
-            Dim pAskTuple = Me.Value.CompressionOption(2)
-            Select Case pAskTuple.Item1
+            Dim pValueTuple = Me.Value.CompressionOption(2)
+            Select Case pValueTuple.Item1
                 Case DecimalCompression.Short100Multiplier
                     options = options Or CompressionOptions.ValueShort100
                 Case DecimalCompression.UInt100Multiplier
@@ -113,13 +113,13 @@ Namespace Socket.Packets.MarketData
                     If options.HasFlag(CompressionOptions.StockIDShort) Then
                         bw.Write(CType(Me.StockID, UShort))
                     Else
-                        bw.Write(CType(Me.StockID, Integer))
+                        bw.Write(Me.StockID)
                     End If
 
                     If options.HasFlag(CompressionOptions.ValueShort100) Then
-                        bw.Write(CType(pAskTuple.Item2, UShort))
+                        bw.Write(CType(pValueTuple.Item2, UShort))
                     ElseIf options.HasFlag(CompressionOptions.ValueInt100) Then
-                        bw.Write(CType(pAskTuple.Item2, UInteger))
+                        bw.Write(CType(pValueTuple.Item2, UInteger))
                     Else
                         bw.Write(Me.Value)
                     End If
