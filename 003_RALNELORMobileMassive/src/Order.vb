@@ -1162,11 +1162,11 @@ Public Class Order
                         Dim lLegCount = lReader.ReadInt32
                         Me.Legs.Clear()
                         For i = 1 To lLegCount
-                            Dim lBuff As OrderLeg = New OrderLeg
+                            Dim lLeg As OrderLeg = New OrderLeg
                             Dim llegLen = lReader.ReadInt32
                             Dim lLegBytes = lReader.ReadBytes(llegLen)
-                            lBuff.fromBytes(lLegBytes)
-                            Me.Legs.Add(lBuff)
+                            lLeg.fromBytes(lLegBytes)
+                            Me.Legs.Add(lLeg)
                         Next
                     End If
                     ' EffectiveTime is cleared first, so a stream that ends before this point
