@@ -835,7 +835,7 @@ Public Class RelativePriceSettings
             Return CalculatePrice_Imp(RelativeTo, Offset, OffsetMode, Order, Nothing, Nothing, eRelativePriceTarget.eLimitPrice)
         End Function
         Friend Function CalculatePrice_Imp(RelativeTo As ePriceRelativeTo, Offset As Decimal, OffsetMode As eRelPriceValMode,
-        Order As Order, MQL As String, mLastMQLRawVal As Decimal?, Target As RelativePriceSettings.eRelativePriceTarget) As Decimal?
+        Order As Order, MQL As String, LastMQLRawVal As Decimal?, Target As RelativePriceSettings.eRelativePriceTarget) As Decimal?
             Dim calcVal As Decimal? = Nothing
             Select Case RelativeTo
                 ' eValue returns the order's current field as it stands. No offset and no rounding
