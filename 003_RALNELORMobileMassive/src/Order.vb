@@ -709,7 +709,7 @@ Public Class Order
                     Case IOrder.eOrderSetting.eLastRelLimit
                         Return Nothing
                     Case IOrder.eOrderSetting.eLastRelStopOffset
-                        lSettings.RelativeTo = RelativePriceSettings.ePriceRelativeTo.eStopPricex
+                        lSettings.RelativeTo = RelativePriceSettings.ePriceRelativeTo.eStopPrice
                         lSettings.RelativeOffset = 0D
                         lSettings.ValueMode = RelativePriceSettings.eRelPriceValMode.eValue
                     Case IOrder.eOrderSetting.eLastRelPegOffset
@@ -922,7 +922,7 @@ Public Class Order
         eTrailTriggerPrice
         eLimitOffset
         eRelativeLimitOffsetSettingsChanged
-        aPegStartValue
+        ePegStartValue
         eOTA
         eConditionsChanged
     End Enum

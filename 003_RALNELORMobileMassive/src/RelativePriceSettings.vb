@@ -330,7 +330,7 @@ Public Class RelativePriceSettings
     ''' </summary>
     Public Function IsStepTo() As Boolean
         Select Case mUpdateType
-            Case eRelPriceUpdateType.eStepToMkt, eRelPriceUpdateType.eStepToTarget, eRelPriceUpdateType.eToNaturalx
+            Case eRelPriceUpdateType.eStepToMkt, eRelPriceUpdateType.eStepToTarget, eRelPriceUpdateType.eToNatural
                 Return True
             Case Else
                 Return False
@@ -486,11 +486,11 @@ Public Class RelativePriceSettings
                 sDescription = "Bid"
             Case ePriceRelativeTo.eLast
                 sDescription = "Last"
-            Case ePriceRelativeTo.eSplitx
+            Case ePriceRelativeTo.eSplit
                 sDescription = "Mid"
             Case ePriceRelativeTo.ePercentNatToFar
                 Return NatToFarDescription(mRelativeOffset, mOrder)
-            Case ePriceRelativeTo.eStopPricex
+            Case ePriceRelativeTo.eStopPrice
                 sDescription = "Stop"
             Case ePriceRelativeTo.ePegMaxIncreaseDecrease
                 ' The order is dereferenced without a check here, unlike in TextRelativeTo.
@@ -545,7 +545,7 @@ Public Class RelativePriceSettings
         Dim sDescription As String = ""
         If Not mOrder Is Nothing Then
             Select Case mUpdateType
-                Case eRelPriceUpdateType.eToNaturalx
+                Case eRelPriceUpdateType.eToNatural
                     If mOrder.isMultileg Then
                         sDescription = " to Nat"
                     ElseIf mOrder.isBuyOrCover Then
@@ -561,7 +561,7 @@ Public Class RelativePriceSettings
                             sDescription = " to Ask"
                         Case ePriceRelativeTo.eBid
                             sDescription = " to Bid"
-                        Case ePriceRelativeTo.eSplitx
+                        Case ePriceRelativeTo.eSplit
                             sDescription = " to Mid"
                         Case ePriceRelativeTo.ePercentNatToFar
                             Return " to " & NatToFarDescription(mStepToOffset, mOrder)
@@ -694,11 +694,11 @@ Public Class RelativePriceSettings
                 End If
             Case ePriceRelativeTo.eLast
                 sDescription = "Last"
-            Case ePriceRelativeTo.eSplitx
+            Case ePriceRelativeTo.eSplit
                 sDescription = "Mid"
             Case ePriceRelativeTo.ePercentNatToFar
                 Return NatToFarDescription(mRelativeOffset, mOrder)
-            Case ePriceRelativeTo.eStopPricex
+            Case ePriceRelativeTo.eStopPrice
                 sDescription = "Stop"
             Case ePriceRelativeTo.ePegMaxIncreaseDecrease
                 If Not mOrder Is Nothing AndAlso mOrder.isBuyOrCover Then
@@ -769,7 +769,7 @@ Public Class RelativePriceSettings
                 Return True
             Case ePriceRelativeTo.ePercentNatToFar
                 Return True
-            Case ePriceRelativeTo.eSplitx
+            Case ePriceRelativeTo.eSplit
                 Return True
             Case Else
                 Return False
@@ -786,7 +786,7 @@ Public Class RelativePriceSettings
         Return (mRelativeTo = ePriceRelativeTo.eAvgEntry) OrElse (mStepToTarget = ePriceRelativeTo.eAvgEntry)
     End Function
     Public Function NeedsStop() As Boolean
-        Return (mRelativeTo = ePriceRelativeTo.eStopPricex)
+        Return (mRelativeTo = ePriceRelativeTo.eStopPrice)
     End Function
     Public Function NeedsMQL() As Boolean
         Return (mRelativeTo = ePriceRelativeTo.eMQL)
@@ -861,7 +861,7 @@ Public Class RelativePriceSettings
                     If Ask IsNot Nothing Then
                         calcVal = Ask.Value
                     End If
-                Case RelativePriceSettings.ePriceRelativeTo.eStopPricex
+                Case RelativePriceSettings.ePriceRelativeTo.eStopPrice
                     calcVal = StopPrice
                 ' Returns directly and skips the offset step below. The start is PegStartValue
                 ' when set, otherwise the bid plus PegDifference for buy/cover and the ask minus
@@ -903,7 +903,7 @@ Public Class RelativePriceSettings
                             Return Order.RoundToPrecision(sVal - Offset, Order)
                         End If
                     End If
-                Case RelativePriceSettings.ePriceRelativeTo.eSplitx
+                Case RelativePriceSettings.ePriceRelativeTo.eSplit
                     If Bid IsNot Nothing AndAlso Ask IsNot Nothing Then
                         ' The mid is cut to whole cents in the order's favour, before the
                         ' precision rounding below. Example: bid 1.00 and ask 1.05 give 1.025,
@@ -1201,8 +1201,8 @@ Public Class RelativePriceSettings
         eBid
         eAvgEntry
         eLast
-        eSplitx
-        eStopPricex
+        eSplit
+        eStopPrice
 
         ePegMaxIncreaseDecrease
         eMQL
@@ -1221,7 +1221,7 @@ Public Class RelativePriceSettings
         eNone
         eReapplyOriginal
         Slope
-        eToNaturalx
+        eToNatural
         eStepToMkt
         eStepToTarget
     End Enum
