@@ -11,10 +11,10 @@ Public Class AccountFilter
         Return Serialize(Me)
     End Function
 
-    Public Shared Function Serialize(ba As AccountFilter) As Byte()
+    Public Shared Function Serialize(filter As AccountFilter) As Byte()
         Using ms As New MemoryStream
             Using bw As New BinaryWriter(ms)
-                Serialize(ba, bw)
+                Serialize(filter, bw)
 
                 Return ms.ToArray
 

@@ -360,8 +360,8 @@ Public Class ClientPacketHandler
             Dim h As IPacketHandler = Nothing
             ' A packet whose main type has no handler is dropped without a log entry.
             If handlers.TryGetValue(maintype, h) Then
-                Dim ss As Boolean = h.Handle(maintype, subType, bytes, client)
-                _Log.Debug($"<- Packet: {maintype} sub:{subType} handled:{ss}")
+                Dim handled As Boolean = h.Handle(maintype, subType, bytes, client)
+                _Log.Debug($"<- Packet: {maintype} sub:{subType} handled:{handled}")
             End If
         Catch ex As Exception
             _Log.Error("Handle DP", ex)
