@@ -54,7 +54,7 @@ Namespace Socket.Packets
         Protected Function SerializeForType(type As PackageType) As PacketBytes
             Using ms As New MemoryStream()
                 Using bw As New BinaryWriter(ms)
-                    bw.Write(CByte(0))
+                    bw.Write(CURR_VER)
                     OnSerialize(bw)
                     Return SerialReturn(type, ms.ToArray)
                 End Using
