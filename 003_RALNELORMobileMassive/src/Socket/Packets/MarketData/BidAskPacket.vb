@@ -27,46 +27,46 @@ Namespace Socket.Packets.MarketData
                     ' The flags byte sets the width of every field after it, so it has to be read
                     ' before any of them.
                     Dim Options As CompressionOptions = BR.ReadByte
-                    Dim tmpBid As New BidAsk
+                    Dim tmpBidAsk As New BidAsk
 
                     If Options.HasFlag(CompressionOptions.StockIDShort) Then
-                        tmpBid.SymbolID = BR.ReadUInt16
+                        tmpBidAsk.SymbolID = BR.ReadUInt16
                     Else
-                        tmpBid.SymbolID = BR.ReadInt32
+                        tmpBidAsk.SymbolID = BR.ReadInt32
                     End If
                     ' Short100 is tested before Int100. SerializeSelf sets at most one flag of
                     ' each pair.
                     If Options.HasFlag(CompressionOptions.AskShort100) Then
                         ' Prices are scaled by 100, so 1234 on the wire becomes 12.34.
-                        tmpBid.Ask = CDec(BR.ReadUInt16) * 0.01D
+                        tmpBidAsk.Ask = CDec(BR.ReadUInt16) * 0.01D
                     ElseIf Options.HasFlag(CompressionOptions.AskInt100) Then
-                        tmpBid.Ask = CDec(BR.ReadUInt32) * 0.01D
+                        tmpBidAsk.Ask = CDec(BR.ReadUInt32) * 0.01D
                     Else
-                        tmpBid.Ask = BR.ReadDecimal
+                        tmpBidAsk.Ask = BR.ReadDecimal
                     End If
 
                     If Options.HasFlag(CompressionOptions.BidShort100) Then
-                        tmpBid.Bid = CDec(BR.ReadUInt16) * 0.01D
+                        tmpBidAsk.Bid = CDec(BR.ReadUInt16) * 0.01D
                     ElseIf Options.HasFlag(CompressionOptions.BidInt100) Then
-                        tmpBid.Bid = CDec(BR.ReadUInt32) * 0.01D
+                        tmpBidAsk.Bid = CDec(BR.ReadUInt32) * 0.01D
                     Else
-                        tmpBid.Bid = BR.ReadDecimal
+                        tmpBidAsk.Bid = BR.ReadDecimal
                     End If
 
                     If Options.HasFlag(CompressionOptions.SizeShort) Then
-                        tmpBid.AskSize = CInt(BR.ReadUInt16)
-                        tmpBid.BidSize = CInt(BR.ReadUInt16)
+                        tmpBidAsk.AskSize = CInt(BR.ReadUInt16)
+                        tmpBidAsk.BidSize = CInt(BR.ReadUInt16)
                     Else
-                        tmpBid.AskSize = BR.ReadInt32
-                        tmpBid.BidSize = BR.ReadInt32
+                        tmpBidAsk.AskSize = BR.ReadInt32
+                        tmpBidAsk.BidSize = BR.ReadInt32
                     End If
 
                     ' Only the ticks are sent, so the Date's Kind is not kept.
-                    tmpBid.DT = New Date(BR.ReadInt64)
+                    tmpBidAsk.DT = New Date(BR.ReadInt64)
 
                     isDelayed = BR.ReadBoolean
 
-                    Me.BidAsk = tmpBid
+                    Me.BidAsk = tmpBidAsk
 
                 End Using
 
