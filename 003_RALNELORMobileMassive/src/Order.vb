@@ -724,8 +724,7 @@ Public Class Order
             If value Is Nothing Then
                 Me.Settings(aType) = Nothing
             Else
-                Dim lArgs As String = Me.RelativeLimitSettings.ToSaveString()
-                Me.Settings(aType) = lArgs
+                Me.Settings(aType) = Me.RelativeLimitSettings.ToSaveString()
             End If
         End Set
     End Property
