@@ -265,7 +265,7 @@ Public Class Order
     ''' </summary>
     Public Sub CopyFrom(aOrder As Order)
 
-        If CType(aOrder.OrdrType, OrderTypeEnum) = OrderTypeEnum.Market AndAlso OrdrType <> OrderTypeEnum.Market Then
+        If aOrder.OrdrType = OrderTypeEnum.Market AndAlso OrdrType <> OrderTypeEnum.Market Then
             aOrder = aOrder
         End If
 
@@ -709,7 +709,7 @@ Public Class Order
                     Case IOrder.eOrderSetting.eLastRelLimit
                         Return Nothing
                     Case IOrder.eOrderSetting.eLastRelStopOffset
-                        lSettings.RelativeTo = RelativePriceSettings.ePriceRelativeTo.eStopPricex
+                        lSettings.RelativeTo = RelativePriceSettings.ePriceRelativeTo.eStopPrice
                         lSettings.RelativeOffset = 0D
                         lSettings.ValueMode = RelativePriceSettings.eRelPriceValMode.eValue
                     Case IOrder.eOrderSetting.eLastRelPegOffset
@@ -724,8 +724,7 @@ Public Class Order
             If value Is Nothing Then
                 Me.Settings(aType) = Nothing
             Else
-                Dim lArgs As String = Me.RelativeLimitSettings.ToSaveString()
-                Me.Settings(aType) = lArgs
+                Me.Settings(aType) = Me.RelativeLimitSettings.ToSaveString()
             End If
         End Set
     End Property
@@ -922,7 +921,7 @@ Public Class Order
         eTrailTriggerPrice
         eLimitOffset
         eRelativeLimitOffsetSettingsChanged
-        aPegStartValue
+        ePegStartValue
         eOTA
         eConditionsChanged
     End Enum
@@ -1053,8 +1052,7 @@ Public Class Order
     End Sub
 
     Public Function ToSaveString() As String
-        Dim lTempElementToString = ToSaveXML().ToString
-        Return lTempElementToString
+        Return ToSaveXML().ToString
     End Function
 
     Public Function ToSaveXML() As XElement
@@ -1163,11 +1161,11 @@ Public Class Order
                         Dim lLegCount = lReader.ReadInt32
                         Me.Legs.Clear()
                         For i = 1 To lLegCount
-                            Dim lBuff As OrderLeg = New OrderLeg
+                            Dim lLeg As OrderLeg = New OrderLeg
                             Dim llegLen = lReader.ReadInt32
                             Dim lLegBytes = lReader.ReadBytes(llegLen)
-                            lBuff.fromBytes(lLegBytes)
-                            Me.Legs.Add(lBuff)
+                            lLeg.fromBytes(lLegBytes)
+                            Me.Legs.Add(lLeg)
                         Next
                     End If
                     ' EffectiveTime is cleared first, so a stream that ends before this point
