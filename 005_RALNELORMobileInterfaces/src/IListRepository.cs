@@ -9,8 +9,8 @@ namespace RALNELOR.Mobile.Interfaces
         /// to keep.
         /// </summary>
         Task<ISymbolList> LoadMore(ISymbolList list);
-        Task<ISymbolList> Load(string listID, string name, ISymbolList.ListTypeEnum tyle);
-        Task<ISymbolList> Load(string listID, string name, ISymbolList.ListTypeEnum tyle, string filter) ;
+        Task<ISymbolList> Load(string listID, string name, ISymbolList.ListTypeEnum type);
+        Task<ISymbolList> Load(string listID, string name, ISymbolList.ListTypeEnum type, string filter) ;
         Task<ISymbolList> ReLoad(ISymbolList list, string filter);
         /// <summary>
         /// startIndex and endIndex pick a range of rows in the list to refresh prices for.
