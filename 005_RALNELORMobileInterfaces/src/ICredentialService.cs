@@ -15,6 +15,6 @@ namespace RALNELOR.Mobile.Interfaces
         /// <summary>
         /// Returns the service itself so calls can be chained.
         /// </summary>
-        ICredentialService CacheLoginCredentials(MobileAuth lr) ;
+        ICredentialService CacheLoginCredentials(MobileAuth credentials) ;
     }
 }
