@@ -13,7 +13,7 @@ Public Class ChartSettings
     Dim _zoom As Integer
     Dim _symbol As String
     Dim _tf As String
-    Dim _tempalteID As Integer ' TEMPLATE_ID
+    Dim _templateID As Integer ' TEMPLATE_ID
 
     Dim timeFrames As New List(Of String)
 
@@ -23,7 +23,7 @@ Public Class ChartSettings
     Public Sub New(tf As String, zoom As Integer, templateID As Integer)
         _tf = tf
         _zoom = zoom
-        _tempalteID = templateID
+        _templateID = templateID
         ' List order defines the index used below: 0 is "1MIN", 9 is "1DAY", 16 is "YEAR".
         timeFrames.Add("1MIN")
         timeFrames.Add("2MIN")
@@ -81,10 +81,10 @@ Public Class ChartSettings
     End Property
     Public Property TemplateID As Integer
         Get
-            Return _tempalteID
+            Return _templateID
         End Get
         Set(value As Integer)
-            _tempalteID = value
+            _templateID = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("templateid"))
         End Set
     End Property
