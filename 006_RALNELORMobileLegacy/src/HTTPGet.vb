@@ -15,8 +15,7 @@ Public Class HTTPGet
 
             Dim response As HttpResponseMessage = Await client.GetAsync(url)
             If response.IsSuccessStatusCode Then
-                Dim responseStr As String = Await response.Content.ReadAsStringAsync()
-                Return responseStr
+                Return Await response.Content.ReadAsStringAsync()
             Else
                 Throw New Exception(response.ReasonPhrase)
             End If
@@ -31,8 +30,7 @@ Public Class HTTPGet
             If response.IsSuccessStatusCode Then
                 Dim responseStr As String = Await response.Content.ReadAsStringAsync()
                 ' A body of "null" gives the default of T.
-                Dim tableData = JsonConvert.DeserializeObject(Of T)(responseStr)
-                Return tableData
+                Return JsonConvert.DeserializeObject(Of T)(responseStr)
             Else
                 Throw New Exception(response.ReasonPhrase)
             End If
@@ -45,8 +43,7 @@ Public Class HTTPGet
     ''' </summary>
     Public Shared Async Function GetByteArrayAsync(url As String) As Task(Of Byte())
         Using client = New HttpClient()
-            Dim response As Byte() = Await client.GetByteArrayAsync(url)
-            Return response
+            Return Await client.GetByteArrayAsync(url)
         End Using
     End Function
 End Class

@@ -13,8 +13,7 @@ Public Class HTTPPost
             'Create the request
             Dim response As HttpResponseMessage = Await client.PostAsync(url, content)
             If response.IsSuccessStatusCode Then
-                Dim responseStr As String = Await response.Content.ReadAsStringAsync()
-                Return responseStr
+                Return Await response.Content.ReadAsStringAsync()
             Else
                 ' The response body is dropped, and callers get only the reason phrase.
                 Throw New Exception(response.ReasonPhrase)
