@@ -150,9 +150,7 @@ Public Class UserService
 
             Dim path As String = getURL("USERTEMPLATES", True)
             log.Log("GET {0}", path)
-            Dim response As JSONServiceResponse(Of List(Of NameIDPair)) = Await HTTPGet.GetAsync(Of JSONServiceResponse(Of List(Of NameIDPair)))(path)
-
-            Return response
+            Return Await HTTPGet.GetAsync(Of JSONServiceResponse(Of List(Of NameIDPair)))(path)
 
         Catch ex As Exception
             log.Log("Exception {0}", ex.ToString)
