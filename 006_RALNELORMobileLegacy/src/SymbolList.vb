@@ -21,7 +21,7 @@ Public Class SymbolList
     Private data As List(Of ISymbolSnapshot)
     Public Sub New(id As String, count As Integer, listtype As ISymbolList.ListTypeEnum, symbolData As IEnumerable(Of ISymbolSnapshot), name As String, filter As String, asOfDate As String)
         ' Default sort is column 2, descending.
-        Me.New(id, count, listtype, symbolData, 2, ISymbolList.SortEnum.Desc, name, filter, asOfDate)
+        Me.New(id, count, listtype, symbolData, SortColumns.PercentChange, ISymbolList.SortEnum.Desc, name, filter, asOfDate)
     End Sub
     Public Sub New(id As String, count As Integer, listtype As ISymbolList.ListTypeEnum, symbolData As IEnumerable(Of ISymbolSnapshot), sortCol As Integer, sortDir As ISymbolList.SortEnum, name As String, filter As String, asOfDate As String)
         MyBase.New()
