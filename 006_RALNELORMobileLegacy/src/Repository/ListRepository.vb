@@ -77,8 +77,7 @@ Public Class ListRepository
 
 
     Public Async Function Load(listID As String, name As String, type As ISymbolList.ListTypeEnum) As Task(Of ISymbolList) Implements IListRepository.Load
-        Dim result = Await Load(listID, name, type, Nothing)
-        Return result
+        Return Await Load(listID, name, type, Nothing)
     End Function
 
     Private Async Function LoadRemote(type As ISymbolList.ListTypeEnum, ld As ListData, Optional filter As String = Nothing) As Task(Of JSONServiceResponse(Of List(Of SymbolDataJsonReturn)))
@@ -118,13 +117,12 @@ Public Class ListRepository
             ' Pages accumulate, so LoadMore extends the list rather than replacing it.
             nSymList.AddRange(list.SymbolData) 'start with what we already have
 
-            Dim req = resp
-            For Each i In req.data
-                nSymList.Add(symMapper.CreateFrom(i))
+            For Each row In resp.data
+                nSymList.Add(symMapper.CreateFrom(row))
             Next
 
-            l = CreateFrom(list, name, req.RowCount, nSymList, filter)
-            l.AsOfDate = req.asOf
+            l = CreateFrom(list, name, resp.RowCount, nSymList, filter)
+            l.AsOfDate = resp.asOf
             l.Page = ld.page
             Return l
         Else 'return existing list, not sure this should ever happen
