@@ -148,7 +148,7 @@ Public Class ListRepository
 
 
     Public Async Function RefreshSymbols(list As ISymbolList, startIndex As Integer, endIndex As Integer, filter As String) As Task(Of ISymbolList) Implements IListRepository.RefreshSymbols
-        Dim s As New List(Of Integer)
+        Dim ids As New List(Of Integer)
 
         Dim symList As New List(Of ISymbolSnapshot)
 
@@ -157,10 +157,10 @@ Public Class ListRepository
         ' endIndex is exclusive. For example, 10 to 20 refreshes rows 10 through 19. Both bounds
         ' must lie within SymbolData.
         For i = startIndex To endIndex - 1
-            s.Add(list.SymbolData(i).ID)
+            ids.Add(list.SymbolData(i).ID)
         Next
 
-        Dim resp = Await svc.SymbolDataAsync(s, Sub() Return)
+        Dim resp = Await svc.SymbolDataAsync(ids, Sub() Return)
 
         If resp IsNot Nothing Then
             Dim index = 0
