@@ -5,8 +5,7 @@ Public MustInherit Class ServiceBase
     Protected mRootURL As String
 
     Sub New()
-        Dim st As New AppState
-        Me.mRootURL = st.BaseURL
+        Me.mRootURL = New AppState().BaseURL
     End Sub
 
     Sub New(rootURL As String)
