@@ -77,8 +77,7 @@ Public Class ListRepository
 
 
     Public Async Function Load(listID As String, name As String, type As ISymbolList.ListTypeEnum) As Task(Of ISymbolList) Implements IListRepository.Load
-        Dim result = Await Load(listID, name, type, Nothing)
-        Return result
+        Return Await Load(listID, name, type, Nothing)
     End Function
 
     Private Async Function LoadRemote(type As ISymbolList.ListTypeEnum, ld As ListData, Optional filter As String = Nothing) As Task(Of JSONServiceResponse(Of List(Of SymbolDataJsonReturn)))
@@ -118,13 +117,12 @@ Public Class ListRepository
             ' Pages accumulate, so LoadMore extends the list rather than replacing it.
             nSymList.AddRange(list.SymbolData) 'start with what we already have
 
-            Dim req = resp
-            For Each i In req.data
-                nSymList.Add(symMapper.CreateFrom(i))
+            For Each row In resp.data
+                nSymList.Add(symMapper.CreateFrom(row))
             Next
 
-            l = CreateFrom(list, name, req.RowCount, nSymList, filter)
-            l.AsOfDate = req.asOf
+            l = CreateFrom(list, name, resp.RowCount, nSymList, filter)
+            l.AsOfDate = resp.asOf
             l.Page = ld.page
             Return l
         Else 'return existing list, not sure this should ever happen
@@ -150,7 +148,7 @@ Public Class ListRepository
 
 
     Public Async Function RefreshSymbols(list As ISymbolList, startIndex As Integer, endIndex As Integer, filter As String) As Task(Of ISymbolList) Implements IListRepository.RefreshSymbols
-        Dim s As New List(Of Integer)
+        Dim ids As New List(Of Integer)
 
         Dim symList As New List(Of ISymbolSnapshot)
 
@@ -159,10 +157,10 @@ Public Class ListRepository
         ' endIndex is exclusive. For example, 10 to 20 refreshes rows 10 through 19. Both bounds
         ' must lie within SymbolData.
         For i = startIndex To endIndex - 1
-            s.Add(list.SymbolData(i).ID)
+            ids.Add(list.SymbolData(i).ID)
         Next
 
-        Dim resp = Await svc.SymbolDataAsync(s, Sub() Return)
+        Dim resp = Await svc.SymbolDataAsync(ids, Sub() Return)
 
         If resp IsNot Nothing Then
             Dim index = 0
