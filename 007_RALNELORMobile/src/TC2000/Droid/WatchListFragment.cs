@@ -142,7 +142,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
 			RTDate = view.FindViewById<TextView>(Resource.Id.rtDate);
 			nativeList = view.FindViewById<ListView>(Resource.Id.wsList);
-			nativeList.SetSelector(17301602);
+			nativeList.SetSelector(Android.Resource.Drawable.ListSelectorBackground);
 			nativeList.ItemClick += clicked;
 			this.RegisterForContextMenu(nativeList);
 			nativeList.ScrollStateChanged +=  async (o, e) =>
@@ -181,9 +181,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
 			// The same tag key is read back in sortByTag, so the three values must match the sort
 			// names used by ListData.SetSortBy and setSortColor.
-			symCol.SetTag(2131034158, "sym");
-			priceCol.SetTag(2131034158, "price");
-			changeCol.SetTag(2131034158, "percent");
+			symCol.SetTag(Resource.Id.tag, "sym");
+			priceCol.SetTag(Resource.Id.tag, "price");
+			changeCol.SetTag(Resource.Id.tag, "percent");
 
 			symCol.Click += sortByTag;
 			priceCol.Click += sortByTag;
@@ -215,7 +215,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		private async void sortByTag (object sender, object args)
 		{			
 			var tv = (TextView)sender;
-			var tag = tv.GetTag(2131034158).ToString();
+			var tag = tv.GetTag(Resource.Id.tag).ToString();
 
 			var ld = ActiveList;
 			ld.SetSortBy(tag);
