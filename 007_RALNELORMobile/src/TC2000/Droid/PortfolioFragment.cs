@@ -322,8 +322,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                         symList.Add(adapter[i].BFCID);
                     }
 
-                    var rt = await RemoteLists.PortfolioPnl(portfolioID, symList);
-                    var data = rt;
+                    var data = await RemoteLists.PortfolioPnl(portfolioID, symList);
 
                     // Activity is null once the fragment is detached; the UI is only updated while
                     // it is attached.
