@@ -390,9 +390,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
         {
             try
             {
-                var a = this.RootActivity();
-                a.setTitle(title, string.Empty);
-                a.hideToolbar();
+                var root = this.RootActivity();
+                root.setTitle(title, string.Empty);
+                root.hideToolbar();
 
                 // The first start does a full load; later starts keep the adapter and refresh only
                 // the visible rows.
