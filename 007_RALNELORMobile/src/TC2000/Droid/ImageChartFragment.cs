@@ -433,8 +433,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 			log.Info("Get Chart Fragment for " + _listWhenCreated + " inded " + position);
 			// Only the page matching the active index is created as active; later changes come
 			// from ActiveSymbol messages.
-			ImageChart c = new ImageChart(ActiveList.Symbols[position], position == this._activePage);
-			return c;
+			return new ImageChart(ActiveList.Symbols[position], position == this._activePage);
 		}
 
 		public void setActivePage(int idx)
