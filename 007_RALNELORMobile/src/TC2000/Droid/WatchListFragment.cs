@@ -308,8 +308,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
 		public override void OnSaveInstanceState(Bundle outState)
 		{			
-			var state = Newtonsoft.Json.JsonConvert.SerializeObject(ActiveList);
-			outState.PutString("listData", state);
+			var listJson = Newtonsoft.Json.JsonConvert.SerializeObject(ActiveList);
+			outState.PutString("listData", listJson);
 			base.OnSaveInstanceState(outState);
 		}
 
