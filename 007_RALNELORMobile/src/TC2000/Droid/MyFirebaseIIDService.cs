@@ -50,8 +50,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
                 tags.Add(UserAuth.Current.cid.ToString());
 
                 // Register is a blocking call, and its result holds the registration id.
-                var regTask = hub.Register(token, tags.ToArray());
-                var regID = regTask.RegistrationId;
+                var registration = hub.Register(token, tags.ToArray());
+                var regID = registration.RegistrationId;
                 Android.Util.Log.Debug(TAG, $"Successful registration of ID {regID}");
                 Analytics.TrackEvent($"Notification Registration of {regID} for {UserAuth.Current.cid}");
             }
