@@ -67,8 +67,6 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		{
 			base.OnCreate(savedInstanceState);
 
-            var data = new JSONServiceResponse<List<SymbolDataJsonReturn>>();
-            data.data = new List<SymbolDataJsonReturn>();
 			searchAdapter = new SymbolSearchAdapter(Activity);
 			svc = new SymbolSearchService();
 			cts = new CancellationTokenSource();
