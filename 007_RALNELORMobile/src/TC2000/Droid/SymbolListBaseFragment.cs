@@ -64,8 +64,8 @@ namespace RALNELOR.Mobile.TC2000.Droid
             switch (item.ItemId)
             {
                 case Resource.Id.addtolist:
-                    var d = new AddSymbolToWatchlistDialog(Rows[info.Position], this.RootActivity());
-                    d.show();
+                    var dialog = new AddSymbolToWatchlistDialog(Rows[info.Position], this.RootActivity());
+                    dialog.show();
                     return true;
                 case Resource.Id.removefromlist:
                     removeSymbol(info.Position);

@@ -26,9 +26,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
 
             SetContentView (Resource.Layout.welcome);
 
-            var v = FindViewById<WelcomeView>(Resource.Id.welcome_view);
+            var welcomeView = FindViewById<WelcomeView>(Resource.Id.welcome_view);
 
-            v.onContinue += async email =>
+            welcomeView.onContinue += async email =>
             {
                 await checkEmail(email);
             };
