@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using o = System.Object;
 
 using RALNELOR.Mobile.TC2000.Droid.Adapters;
 using Android.Content;
