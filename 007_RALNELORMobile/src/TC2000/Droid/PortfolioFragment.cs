@@ -322,8 +322,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
                         symList.Add(adapter[i].BFCID);
                     }
 
-                    var rt = await RemoteLists.PortfolioPnl(portfolioID, symList);
-                    var data = rt;
+                    var data = await RemoteLists.PortfolioPnl(portfolioID, symList);
 
                     // Activity is null once the fragment is detached; the UI is only updated while
                     // it is attached.
@@ -391,9 +390,9 @@ namespace RALNELOR.Mobile.TC2000.Droid
         {
             try
             {
-                var a = this.RootActivity();
-                a.setTitle(title, string.Empty);
-                a.hideToolbar();
+                var root = this.RootActivity();
+                root.setTitle(title, string.Empty);
+                root.hideToolbar();
 
                 // The first start does a full load; later starts keep the adapter and refresh only
                 // the visible rows.

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using o = System.Object;
 
 using RALNELOR.Mobile.TC2000.Droid.Adapters;
 using Android.Content;
@@ -67,8 +66,6 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		{
 			base.OnCreate(savedInstanceState);
 
-            var data = new JSONServiceResponse<List<SymbolDataJsonReturn>>();
-            data.data = new List<SymbolDataJsonReturn>();
 			searchAdapter = new SymbolSearchAdapter(Activity);
 			svc = new SymbolSearchService();
 			cts = new CancellationTokenSource();
