@@ -113,22 +113,22 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
             _orderType = _view.FindViewById<Spinner>(Resource.Id.OrderType);
             _orderType.ItemSelected += orderTypeChanged;
-            var aa1 = ArrayAdapter.CreateFromResource(
+            var orderTypeAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.ordertype_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            aa1.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
-            _orderType.Adapter = aa1;
+            orderTypeAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
+            _orderType.Adapter = orderTypeAdapter;
 
             _Side = _view.FindViewById<Spinner>(Resource.Id.Side);
-            var aa2 = ArrayAdapter.CreateFromResource(
+            var sideAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.ordersides_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            _Side.Adapter = aa2;
+            _Side.Adapter = sideAdapter;
 
 
             _TIF = _view.FindViewById<Spinner>(Resource.Id.TimeInForce);
-            var aa3 = ArrayAdapter.CreateFromResource(
+            var durationAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.orderduration_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            aa3.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
-            _TIF.Adapter = aa3;
+            durationAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
+            _TIF.Adapter = durationAdapter;
             _TIF.ItemSelected += TIFChagned;
 
             _Limit = _view.FindViewById<EditText>(Resource.Id.LimitPrice);
