@@ -129,7 +129,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
                             _view.Context, Resource.Array.orderduration_Array, Resource.Layout.support_simple_spinner_dropdown_item);
             durationAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
             _TIF.Adapter = durationAdapter;
-            _TIF.ItemSelected += TIFChagned;
+            _TIF.ItemSelected += TIFChanged;
 
             _Limit = _view.FindViewById<EditText>(Resource.Id.LimitPrice);
 
@@ -261,7 +261,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         }
 
 
-        private void TIFChagned(object sender, AdapterView.ItemSelectedEventArgs e)
+        private void TIFChanged(object sender, AdapterView.ItemSelectedEventArgs e)
         {
             //TIF in Order Entry does nothing
         }
