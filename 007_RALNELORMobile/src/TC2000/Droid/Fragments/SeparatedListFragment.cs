@@ -172,12 +172,12 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
                         var accounts = await userService.BrokerageAccounts();
                         // Accounts are split by isSimulated: live ones first under one header,
                         // paper ones after under another.
-                        var modeledSim = accounts.Where(x => x.isSimulated).Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
-                        var modeled = accounts.Where(x => !x.isSimulated).Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
-                        if(modeled.Count > 0)                        
-                            setData("TC2000 Brokerage",modeled);
-                        if(modeledSim.Count > 0)
-                            setData("Paper Accounts",modeledSim);
+                        var paperAccounts = accounts.Where(x => x.isSimulated).Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
+                        var liveAccounts = accounts.Where(x => !x.isSimulated).Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
+                        if(liveAccounts.Count > 0)                        
+                            setData("TC2000 Brokerage",liveAccounts);
+                        if(paperAccounts.Count > 0)
+                            setData("Paper Accounts",paperAccounts);
                         // Bound only after both sections are added, so the list draws complete.
                         nativeList.Adapter = adapter;
  
