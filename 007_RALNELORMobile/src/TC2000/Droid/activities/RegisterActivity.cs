@@ -14,7 +14,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 	[Activity(Label = "TC2000", NoHistory = false, Icon = "@drawable/icon", Theme = "@style/DarkTheme")]
 	public class RegisterActivity : LoginActivityBase
 	{
-		EditText email;
+		EditText txtNickname;
 		EditText pass1;
 		TextView txtWelcome;
 
@@ -38,10 +38,10 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 				progress.SetTitle("Signing In");
 				progress.SetMessage("Please wait while signing in...");
 				progress.Show();
-				var txtEmail = FindViewById<TextView>(Resource.Id.txtRegisterNickname);
+				var txtName = FindViewById<TextView>(Resource.Id.txtRegisterNickname);
 				var txtPass1 = FindViewById<TextView>(Resource.Id.txtRegisterPass2);
 				var cbxTerms = FindViewById<CheckBox>(Resource.Id.cbxTerms);
-				MobileAuth auth = await this.svc.Create(txtEmail.Text, UserAuth.Current.PendingEmail, txtPass1.Text, txtPass1.Text, cbxTerms.Checked, app);
+				MobileAuth auth = await this.svc.Create(txtName.Text, UserAuth.Current.PendingEmail, txtPass1.Text, txtPass1.Text, cbxTerms.Checked, app);
 
 				if (loginOk(auth))
 					await this.handleSignIn(auth);
@@ -65,10 +65,10 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 		{
 			SetContentView(Resource.Layout.register);
 
-			var btnLogin = FindViewById<Button>(Resource.Id.btnRegisterCreate);
+			var btnCreate = FindViewById<Button>(Resource.Id.btnRegisterCreate);
 			txtWelcome = FindViewById<TextView>(Resource.Id.txtWelcome);
 			txtWelcome.Text = string.Format("Welcome {0}", UserAuth.Current.PendingEmail);
-			this.email = FindViewById<EditText>(Resource.Id.txtRegisterNickname);
+			this.txtNickname = FindViewById<EditText>(Resource.Id.txtRegisterNickname);
 			pass1 = FindViewById<EditText>(Resource.Id.txtRegisterPass2);
 
 			var app = DIService.current.Resolve<IAppInfo>();
@@ -92,7 +92,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 
 			// Enter on the nickname field only moves focus to the password field; it does not
 			// submit.
-			this.email.KeyPress += (object sender, View.KeyEventArgs e) =>
+			this.txtNickname.KeyPress += (object sender, View.KeyEventArgs e) =>
 			{
 				if (e.Event.Action == Android.Views.KeyEventActions.Down && e.KeyCode == Keycode.Enter)
 				{
@@ -111,7 +111,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 
 			// The button and the password Enter key both call Register, so a sign-up can start
 			// from either.
-			btnLogin.Click += async (object sender, EventArgs e) =>
+			btnCreate.Click += async (object sender, EventArgs e) =>
 			{
 				var nickname = FindViewById<EditText>(Resource.Id.txtRegisterNickname).Text;
 
