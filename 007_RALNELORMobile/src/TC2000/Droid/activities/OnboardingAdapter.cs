@@ -121,7 +121,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         OnboardingPage[] pages;
         public OnboardCatalog()
         {
-            this.pages = OnboardCatalog.treeBuiltInCatalog;
+            this.pages = OnboardCatalog.builtInCatalog;
         }
 
         public OnboardingPage this[int i]
@@ -143,7 +143,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         /// <summary>
         /// Order here is display order, not the order of the drawable names.
         /// </summary>
-        static OnboardingPage[] treeBuiltInCatalog = new OnboardingPage[] {
+        static OnboardingPage[] builtInCatalog = new OnboardingPage[] {
             new OnboardingPage()
             {
                imageId=Resource.Drawable.wb_andro3
