@@ -56,8 +56,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         /// </summary>
         public override Java.Lang.Object InstantiateItem(ViewGroup container, int position)
         {
-            int size = Count;
-
             if (position == 3)
             {
                 View last = mLayoutInflater.Inflate(Resource.Layout.item_last,container,false);
