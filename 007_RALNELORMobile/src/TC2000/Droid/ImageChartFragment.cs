@@ -702,7 +702,7 @@ namespace RALNELOR.Mobile.TC2000.Droid
 		{
 			try
 			{
-				loader.RecylceBMP();
+				loader.RecycleBMP();
 				iv.SetImageBitmap(null);
 				iv.SetImageDrawable(null);
 

@@ -74,7 +74,7 @@ namespace RALNELOR.Mobile.TC2000.Store
         /// <summary>
         /// Gives the shown bitmap back to BitmapCache for reuse by a later decode.
         /// </summary>
-        public void RecylceBMP()
+        public void RecycleBMP()
         {
             var old = Interlocked.Exchange(ref shown, null);
             if (old != null)
