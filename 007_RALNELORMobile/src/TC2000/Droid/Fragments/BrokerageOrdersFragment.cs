@@ -191,8 +191,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         {
             // An empty list clears rows from a previous account while the new account's orders
             // load.
-            var DummyOrders = new List<Order>();
-            setData(DummyOrders);
+            setData(new List<Order>());
         }
 
         Spinner _Account;
