@@ -97,8 +97,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Utils
         {
             ISharedPreferences sharedPref =
            ctx.GetSharedPreferences(PREFERENCES_FILE, FileCreationMode.Private);
-            string settingValue = sharedPref.GetString(settingName, defaultValue);
-            return settingValue;
+            return sharedPref.GetString(settingName, defaultValue);
         }
 
         public static string getOnboardingVersion (Context ctx)
@@ -113,9 +112,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Utils
         public static bool showOnboarding(Context ctx) 
         {
 
-            var result = getOnboardingVersion(ctx) != ONBOARD_VERSION;
-
-            return result;
+            return getOnboardingVersion(ctx) != ONBOARD_VERSION;
 
         }
 
@@ -136,8 +133,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Utils
         public static bool readSharedSetting(Context ctx, string settingName, bool defaultValue)
         {
             ISharedPreferences sharedPref = ctx.GetSharedPreferences(PREFERENCES_FILE, FileCreationMode.Private);
-            bool settingValue = sharedPref.GetBoolean(settingName, defaultValue);
-            return settingValue;
+            return sharedPref.GetBoolean(settingName, defaultValue);
         }
 
         public static void saveSharedSetting(Context ctx, string settingName, bool settingValue)
