@@ -212,9 +212,9 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             }
             if (result.ClientID == pendingOrder.ClientID)
             {
-                string mesageToShow = success ? "Order Placed" : "Order Failed:" + message;
+                string messageToShow = success ? "Order Placed" : "Order Failed:" + message;
                 //Show Toast
-                this.RootActivity().Toast(mesageToShow);
+                this.RootActivity().Toast(messageToShow);
                 reset.Set();
                 pendingOrder = null;
                 if (success)

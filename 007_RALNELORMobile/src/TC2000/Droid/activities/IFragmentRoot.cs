@@ -22,7 +22,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         /// <summary>
         /// The key names the button so ClearRightActionButtons can remove them later.
         /// </summary>
-        void ShowRightActionButton(string key,string label, Action clicked, int resrouce);
+        void ShowRightActionButton(string key,string label, Action clicked, int resource);
         void ClearRightActionButtons();
 
         void showFragment(Fragment f);
