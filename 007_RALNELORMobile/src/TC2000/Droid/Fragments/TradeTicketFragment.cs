@@ -253,7 +253,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
         public void LoadAccounts()
         {
-            var us = DIService.current.Resolve<UserService>();
             var allAccounts = ClientPacketHandler.Broker.AllAccounts();
             accounts = allAccounts.Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
 

@@ -71,8 +71,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 			this.txtNickname = FindViewById<EditText>(Resource.Id.txtRegisterNickname);
 			pass1 = FindViewById<EditText>(Resource.Id.txtRegisterPass2);
 
-			var app = DIService.current.Resolve<IAppInfo>();
-
 			// Enter on the password field submits. Only the key-down half is handled, so one press
 			// sends one request.
 			this.pass1.KeyPress += async (object sender, View.KeyEventArgs e) =>
@@ -113,8 +111,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 			// from either.
 			btnCreate.Click += async (object sender, EventArgs e) =>
 			{
-				var nickname = FindViewById<EditText>(Resource.Id.txtRegisterNickname).Text;
-
 				await Register();
 			};
 
