@@ -137,8 +137,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             _Account.ItemSelected += _Account_ItemSelected;
             var allAccounts = ClientPacketHandler.Broker.AllAccounts();            
             accounts = allAccounts.Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
-            var adapter = new SimpleListAdapter(this.Activity, accounts);
-            _Account.Adapter = adapter;
+            _Account.Adapter = new SimpleListAdapter(this.Activity, accounts);
 
             RTDate = view.FindViewById<TextView>(Resource.Id.RTDate);
 
