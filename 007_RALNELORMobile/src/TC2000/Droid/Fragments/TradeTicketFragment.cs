@@ -233,7 +233,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             order.BFCID = _symbolID;
             // Convert.ToDecimal throws FormatException on blank or non-numeric text; sendOrder
             // then sends nothing.
-            order.Quantity = Convert.ToDecimal((_Qty).Text);
+            order.Quantity = Convert.ToDecimal(_Qty.Text);
             order.AccountID = Convert.ToInt32(accounts[_Account.SelectedItemPosition].i);
             order.OrdrType = OrderTypeForIndex(_orderType.SelectedItemPosition);
             if (order.OrdrType == IOrder.OrderTypeEnum.Limit)
