@@ -50,7 +50,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
 			}
 			catch (Exception ex)
 			{
-				this.showAlert("Error", ex.Message.ToString());
+				this.showAlert("Error", ex.Message);
 			}
 			finally
 			{
