@@ -113,23 +113,23 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
             _orderType = _view.FindViewById<Spinner>(Resource.Id.OrderType);
             _orderType.ItemSelected += orderTypeChanged;
-            var aa1 = ArrayAdapter.CreateFromResource(
+            var orderTypeAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.ordertype_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            aa1.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
-            _orderType.Adapter = aa1;
+            orderTypeAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
+            _orderType.Adapter = orderTypeAdapter;
 
             _Side = _view.FindViewById<Spinner>(Resource.Id.Side);
-            var aa2 = ArrayAdapter.CreateFromResource(
+            var sideAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.ordersides_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            _Side.Adapter = aa2;
+            _Side.Adapter = sideAdapter;
 
 
             _TIF = _view.FindViewById<Spinner>(Resource.Id.TimeInForce);
-            var aa3 = ArrayAdapter.CreateFromResource(
+            var durationAdapter = ArrayAdapter.CreateFromResource(
                             _view.Context, Resource.Array.orderduration_Array, Resource.Layout.support_simple_spinner_dropdown_item);
-            aa3.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
-            _TIF.Adapter = aa3;
-            _TIF.ItemSelected += TIFChagned;
+            durationAdapter.SetDropDownViewResource(Android.Resource.Layout.SimpleSpinnerDropDownItem);
+            _TIF.Adapter = durationAdapter;
+            _TIF.ItemSelected += TIFChanged;
 
             _Limit = _view.FindViewById<EditText>(Resource.Id.LimitPrice);
 
@@ -212,9 +212,9 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             }
             if (result.ClientID == pendingOrder.ClientID)
             {
-                string mesageToShow = success ? "Order Placed" : "Order Failed:" + message;
+                string messageToShow = success ? "Order Placed" : "Order Failed:" + message;
                 //Show Toast
-                this.RootActivity().Toast(mesageToShow);
+                this.RootActivity().Toast(messageToShow);
                 reset.Set();
                 pendingOrder = null;
                 if (success)
@@ -233,7 +233,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
             order.BFCID = _symbolID;
             // Convert.ToDecimal throws FormatException on blank or non-numeric text; sendOrder
             // then sends nothing.
-            order.Quantity = Convert.ToDecimal((_Qty).Text);
+            order.Quantity = Convert.ToDecimal(_Qty.Text);
             order.AccountID = Convert.ToInt32(accounts[_Account.SelectedItemPosition].i);
             order.OrdrType = OrderTypeForIndex(_orderType.SelectedItemPosition);
             if (order.OrdrType == IOrder.OrderTypeEnum.Limit)
@@ -253,7 +253,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
 
         public void LoadAccounts()
         {
-            var us = DIService.current.Resolve<UserService>();
             var allAccounts = ClientPacketHandler.Broker.AllAccounts();
             accounts = allAccounts.Select(x => new NameIDPair { n = x.Name, i = x.ID.ToString() }).ToList();
 
@@ -261,7 +260,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.Fragments
         }
 
 
-        private void TIFChagned(object sender, AdapterView.ItemSelectedEventArgs e)
+        private void TIFChanged(object sender, AdapterView.ItemSelectedEventArgs e)
         {
             //TIF in Order Entry does nothing
         }

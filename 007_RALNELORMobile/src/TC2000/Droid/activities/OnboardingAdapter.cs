@@ -56,8 +56,6 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         /// </summary>
         public override Java.Lang.Object InstantiateItem(ViewGroup container, int position)
         {
-            int size = Count;
-
             if (position == 3)
             {
                 View last = mLayoutInflater.Inflate(Resource.Layout.item_last,container,false);
@@ -121,7 +119,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         OnboardingPage[] pages;
         public OnboardCatalog()
         {
-            this.pages = OnboardCatalog.treeBuiltInCatalog;
+            this.pages = OnboardCatalog.builtInCatalog;
         }
 
         public OnboardingPage this[int i]
@@ -143,7 +141,7 @@ namespace RALNELOR.Mobile.TC2000.Droid.activities
         /// <summary>
         /// Order here is display order, not the order of the drawable names.
         /// </summary>
-        static OnboardingPage[] treeBuiltInCatalog = new OnboardingPage[] {
+        static OnboardingPage[] builtInCatalog = new OnboardingPage[] {
             new OnboardingPage()
             {
                imageId=Resource.Drawable.wb_andro3
