@@ -12,7 +12,6 @@ using System.Net;
 using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Threading;
-using RALNELOR.Mobile.AESCrypt1;
 using RALNELOR.Mobile.Atlas;
 using RALNELOR.Mobile.Massive;
 using RALNELOR.Mobile.Massive.Socket.Packets;

@@ -3,7 +3,6 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Security.Cryptography;
-using RALNELOR.Mobile.AESCrypt1;
 using RALNELOR.Mobile.Atlas;
 
 namespace RALNELOR.Tests

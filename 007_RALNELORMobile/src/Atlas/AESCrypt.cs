@@ -2,7 +2,7 @@ using System;
 using System.IO;
 using System.Security.Cryptography;
 
-namespace RALNELOR.Mobile.AESCrypt1
+namespace RALNELOR.Mobile.Atlas
 {
     /// <summary>
     /// AES-CBC with PKCS7 padding; each message carries its own random IV in front of the cipher text.

@@ -5,7 +5,6 @@ using System.Net.Sockets;
 using System.IO;
 using RALNELOR.Mobile.Massive;
 using System.Security.Cryptography;
-using RALNELOR.Mobile.AESCrypt1;
 
 namespace RALNELOR.Mobile.Atlas
 {
