@@ -214,8 +214,8 @@ namespace RALNELOR.Mobile.Atlas
         #region RSA stuff
         public void CreateKey()
         {
-            RSACrypt key = new RSACrypt(1024);
-            mMyRSAKey = key.GenerateKeyx(1024);
+            RSACrypt key = new RSACrypt(RSACrypt.LOCAL_KEY_SIZE);
+            mMyRSAKey = key.GenerateKeyx(RSACrypt.LOCAL_KEY_SIZE);
         }
         void KeyComplete(RSACrypt.RSAKey aKey)
         {
@@ -549,7 +549,7 @@ namespace RALNELOR.Mobile.Atlas
         void FinishHandshake(AtlasDP dp)
         {
             //Decrypt the message with my private key
-            RSACrypt RSA = new RSACrypt(mMyRSAKey, 1024);
+            RSACrypt RSA = new RSACrypt(mMyRSAKey, RSACrypt.LOCAL_KEY_SIZE);
             byte[] key = DecryptLongArray(dp.Data, RSA);
             using (MemoryStream ms = new MemoryStream(key))
             {
@@ -626,7 +626,7 @@ namespace RALNELOR.Mobile.Atlas
         static byte[] SignData(byte[] bytes, string HashKey, string RemoteRSAPublicKey)
         {
             byte[] hash = Hash.ComputeHashBytes(bytes, Hash.HashAlgorithmEnum.HMAC_SHA1, null, HashKey);
-            RSACrypt Enc = new RSACrypt(RemoteRSAPublicKey, 3072);
+            RSACrypt Enc = new RSACrypt(RemoteRSAPublicKey, RSACrypt.SERVER_KEY_SIZE);
             byte[] hashEnc = Enc.Encrypt(hash);
             using (MemoryStream ms = new MemoryStream(bytes.Length + hashEnc.Length + 8))
             {
@@ -653,7 +653,7 @@ namespace RALNELOR.Mobile.Atlas
         static VerifyReturn VerifySigning(byte[] bytes, string HashKey, RSACrypt.RSAKey RSAKey)
         {
             VerifyReturn r = new VerifyReturn();
-            RSACrypt Dec = new RSACrypt(RSAKey, 1024);
+            RSACrypt Dec = new RSACrypt(RSAKey, RSACrypt.LOCAL_KEY_SIZE);
             using (MemoryStream ms = new MemoryStream(bytes))
             {
                 using (BinaryReader w = new BinaryReader(ms))
