@@ -70,7 +70,7 @@ namespace RALNELOR.Tests
         [Fact]
         public void LongArray_RsaRoundTripLongerThanOneBlock()
         {
-            RSACrypt.RSAKey key = new RSACrypt(RSACrypt.LOCAL_KEY_SIZE).GenerateKeyx(RSACrypt.LOCAL_KEY_SIZE);
+            RSACrypt.RSAKey key = new RSACrypt(RSACrypt.LOCAL_KEY_SIZE).GenerateKey(RSACrypt.LOCAL_KEY_SIZE);
             RSACrypt pub = new RSACrypt(key.PublicKey, RSACrypt.LOCAL_KEY_SIZE);
             byte[] data = LongInput();
 

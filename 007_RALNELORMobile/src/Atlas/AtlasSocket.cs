@@ -215,7 +215,7 @@ namespace RALNELOR.Mobile.Atlas
         public void CreateKey()
         {
             RSACrypt key = new RSACrypt(RSACrypt.LOCAL_KEY_SIZE);
-            mMyRSAKey = key.GenerateKeyx(RSACrypt.LOCAL_KEY_SIZE);
+            mMyRSAKey = key.GenerateKey(RSACrypt.LOCAL_KEY_SIZE);
         }
         void KeyComplete(RSACrypt.RSAKey aKey)
         {

@@ -35,7 +35,7 @@ namespace RALNELOR.Mobile.Atlas
             return Key;
         }
 
-        internal RSAKey GenerateKeyx(int Size)
+        internal RSAKey GenerateKey(int Size)
         {
             RSACryptoServiceProvider rsaP = new RSACryptoServiceProvider(Size);
             RSAKey Key = new RSAKey();

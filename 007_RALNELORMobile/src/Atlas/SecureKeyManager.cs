@@ -47,7 +47,7 @@ namespace RALNELOR.Mobile.Atlas
             public void CreateKey()
             {
                 RSACrypt rp = new RSACrypt(RSACrypt.LOCAL_KEY_SIZE);
-                MyRSAKey = rp.GenerateKeyx(RSACrypt.LOCAL_KEY_SIZE);
+                MyRSAKey = rp.GenerateKey(RSACrypt.LOCAL_KEY_SIZE);
             }
 
             void KeyComplete(RSACrypt.RSAKey aKey)
