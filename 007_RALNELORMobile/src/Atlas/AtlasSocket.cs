@@ -588,7 +588,7 @@ namespace RALNELOR.Mobile.Atlas
                         {
                             while (ms2.Position < ms2.Length)
                             {
-                                int len = (int)Math.Min(50 ,(int)(ms2.Length - ms2.Position));
+                                int len = Math.Min(50 ,(int)(ms2.Length - ms2.Position));
                                 byte[] tmp = r.ReadBytes(len);
                                 byte[] E = Encrypt.Encrypt(tmp);
                                 w.Write(E.Length);

@@ -83,7 +83,7 @@ namespace RALNELOR.Mobile.Atlas
         {
             if (salt != null)
             {
-                int num = System.Convert.ToInt32(System.Math.Floor((double)(salt.Length / 2)));
+                int num = salt.Length / 2;
                 string value = salt.Substring(0, num);
                 string value2 = salt.Substring(num);
                 StringBuilder stringBuilder = new StringBuilder();

@@ -19,7 +19,7 @@ namespace RALNELOR.Mobile.Atlas
                 ColCount = aDP.ReadInt32();
                 for (i = 1; i <= ColCount; i++)
                 {
-                    Key += Convert.ToInt32(Read7BitEncoded(aDP));
+                    Key += Read7BitEncoded(aDP);
                     Data[Key] = aDP.ReadSingle();
                 }
             }
@@ -73,7 +73,7 @@ namespace RALNELOR.Mobile.Atlas
             {
                 BFCIDs.Sort();
                 int numPrev = 0;
-                aDP.Write(Convert.ToInt32(-1));
+                aDP.Write(-1);
                 aDP.Write(BFCIDs.Count);
                 foreach (int bfcid in BFCIDs)
                 {
@@ -103,7 +103,7 @@ namespace RALNELOR.Mobile.Atlas
                     int Key = 0;
                     for (int i = 1; i <= ColCount; i++)
                     {
-                        Key += Convert.ToInt32(Read7BitEncoded(dp));
+                        Key += Read7BitEncoded(dp);
                         Target.Add(Key);
                     }
                 }
