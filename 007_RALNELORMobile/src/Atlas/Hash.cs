@@ -83,13 +83,13 @@ namespace RALNELOR.Mobile.Atlas
         {
             if (salt != null)
             {
-                int num = salt.Length / 2;
-                string value = salt.Substring(0, num);
-                string value2 = salt.Substring(num);
+                int half = salt.Length / 2;
+                string saltStart = salt.Substring(0, half);
+                string saltEnd = salt.Substring(half);
                 StringBuilder stringBuilder = new StringBuilder();
-                stringBuilder.Append(value);
+                stringBuilder.Append(saltStart);
                 stringBuilder.Append(plaintext);
-                stringBuilder.Append(value2);
+                stringBuilder.Append(saltEnd);
                 return stringBuilder.ToString();
             }
             return plaintext;
