@@ -120,40 +120,40 @@ namespace RALNELOR.Mobile.Atlas
         public static int Read7BitEncoded(BinaryReader source)
         {
             byte _currentByte = 0;
-            int num = 0;
-            int num2 = 0;
+            int value = 0;
+            int shift = 0;
             do
             {
-                if (num2 == 35)
+                if (shift == 35)
                 {
                     throw new Exception("Format_Bad7BitInt32");
                 }
                 _currentByte = source.ReadByte();
-                num |= (_currentByte & 127) << num2;
-                num2 += 7;
+                value |= (_currentByte & 127) << shift;
+                shift += 7;
             }
             while ((_currentByte & 128) != 0);
-            return num;
+            return value;
         }
 
         public static int Read7BitEncoded(byte[] source,ref int Pos)
         {
             byte _currentByte = 0;
-            int num = 0;
-            int num2 = 0;
+            int value = 0;
+            int shift = 0;
             do
             {
-                if (num2 == 35)
+                if (shift == 35)
                 {
                     throw new Exception("Format_Bad7BitInt32");
                 }
                 _currentByte = source[Pos];
                 Pos = Pos + 1;
-                num |= (_currentByte & 127) << num2;
-                num2 += 7;
+                value |= (_currentByte & 127) << shift;
+                shift += 7;
             }
             while ((_currentByte & 128) != 0);
-            return num;
+            return value;
         }
 
         public static void Write7BitEncoded(int Value, BinaryWriter dest)
