@@ -77,8 +77,7 @@ namespace RALNELOR.Mobile.Atlas
                 aDP.Write(BFCIDs.Count);
                 foreach (int bfcid in BFCIDs)
                 {
-                    int numNext = bfcid;
-                    Write7BitEncoded(numNext - numPrev, aDP);
+                    Write7BitEncoded(bfcid - numPrev, aDP);
                     numPrev = bfcid;
                 }
             }
