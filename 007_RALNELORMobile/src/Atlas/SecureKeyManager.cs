@@ -16,7 +16,6 @@ namespace RALNELOR.Mobile.Atlas
         static LoginPack CreateLoginPack(string aFullKey)
         {
             LoginPack lp = new LoginPack();
-            System.DateTime Start = DateTime.Now;
             lp.aRemoteRSAPublicKey = aFullKey;
             lp.CreateKey();
             while (lp.MyRSAKey == null)
@@ -35,7 +34,6 @@ namespace RALNELOR.Mobile.Atlas
                     lp.Data = AtlasSocket.EncryptLongArray(openBy, rp);
                 }
             }
-            var w = System.DateTime.Now.Subtract(Start);
             return lp;
         }
 
