@@ -8,8 +8,8 @@ namespace RALNELOR.Mobile.Atlas
 {
     class LoginEncrypt
     {
-        static string Pop="SALT_SOURCE_PLACEHOLDER";
-        static string drag = "PASSWORD_PLACEHOLDER";
+        static string SaltSource="SALT_SOURCE_PLACEHOLDER";
+        static string Password = "PASSWORD_PLACEHOLDER";
         public static string EncryptLogin(string aPlainText)
         {
             return ToEBytes(ToEBytes(aPlainText));
@@ -20,22 +20,22 @@ namespace RALNELOR.Mobile.Atlas
         }
         #region blowfish
 
-        static byte[] Pep()
+        static byte[] Salt()
         {
-            var az = Encoding.UTF8.GetBytes(Pop.Substring(1).ToUpper());
-            Array.Reverse(az);
-            return az;
+            var salt = Encoding.UTF8.GetBytes(SaltSource.Substring(1).ToUpper());
+            Array.Reverse(salt);
+            return salt;
         }
 
         public static byte[] ToEBytes(byte[] data)
         {
             var aes = new AesManaged();
-            var pg = new Rfc2898DeriveBytes(drag, Pep());
+            var keyGenerator = new Rfc2898DeriveBytes(Password, Salt());
             aes.BlockSize = aes.LegalBlockSizes[0].MaxSize;
             aes.KeySize = aes.LegalKeySizes[0].MaxSize;
             // NB: Size is expressed in bits here
-            aes.Key = pg.GetBytes(aes.KeySize / 8);
-            aes.IV = pg.GetBytes(aes.BlockSize / 8);
+            aes.Key = keyGenerator.GetBytes(aes.KeySize / 8);
+            aes.IV = keyGenerator.GetBytes(aes.BlockSize / 8);
             System.Security.Cryptography.ICryptoTransform encryptor = aes.CreateEncryptor();
             MemoryStream ms = new MemoryStream();
             CryptoStream cs = new CryptoStream(ms, encryptor, CryptoStreamMode.Write);
