@@ -484,11 +484,11 @@ namespace RALNELOR.Mobile.Atlas
             }
             return false;
         }
-        PacketHeader ReadHeader(BinaryReader dp)
+        PacketHeader ReadHeader(BinaryReader r)
         {
             PacketHeader h = new PacketHeader();
-            h.Version = dp.ReadByte();
-            h.SentTime = new DateTime(dp.ReadInt64());
+            h.Version = r.ReadByte();
+            h.SentTime = new DateTime(r.ReadInt64());
             return h;
         }
         byte[] MakePacketHeader()
