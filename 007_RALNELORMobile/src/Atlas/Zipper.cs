@@ -19,7 +19,7 @@ namespace RALNELOR.Mobile.Atlas
                 ColCount = aDP.ReadInt32();
                 for (i = 1; i <= ColCount; i++)
                 {
-                    Key += Convert.ToInt32(Read7BitEncoded(aDP));
+                    Key += Read7BitEncoded(aDP);
                     Data[Key] = aDP.ReadSingle();
                 }
             }
@@ -73,12 +73,11 @@ namespace RALNELOR.Mobile.Atlas
             {
                 BFCIDs.Sort();
                 int numPrev = 0;
-                aDP.Write(Convert.ToInt32(-1));
+                aDP.Write(-1);
                 aDP.Write(BFCIDs.Count);
                 foreach (int bfcid in BFCIDs)
                 {
-                    int numNext = bfcid;
-                    Write7BitEncoded(numNext - numPrev, aDP);
+                    Write7BitEncoded(bfcid - numPrev, aDP);
                     numPrev = bfcid;
                 }
             }
@@ -103,7 +102,7 @@ namespace RALNELOR.Mobile.Atlas
                     int Key = 0;
                     for (int i = 1; i <= ColCount; i++)
                     {
-                        Key += Convert.ToInt32(Read7BitEncoded(dp));
+                        Key += Read7BitEncoded(dp);
                         Target.Add(Key);
                     }
                 }
@@ -120,40 +119,40 @@ namespace RALNELOR.Mobile.Atlas
         public static int Read7BitEncoded(BinaryReader source)
         {
             byte _currentByte = 0;
-            int num = 0;
-            int num2 = 0;
+            int value = 0;
+            int shift = 0;
             do
             {
-                if (num2 == 35)
+                if (shift == 35)
                 {
                     throw new Exception("Format_Bad7BitInt32");
                 }
                 _currentByte = source.ReadByte();
-                num |= (_currentByte & 127) << num2;
-                num2 += 7;
+                value |= (_currentByte & 127) << shift;
+                shift += 7;
             }
             while ((_currentByte & 128) != 0);
-            return num;
+            return value;
         }
 
         public static int Read7BitEncoded(byte[] source,ref int Pos)
         {
             byte _currentByte = 0;
-            int num = 0;
-            int num2 = 0;
+            int value = 0;
+            int shift = 0;
             do
             {
-                if (num2 == 35)
+                if (shift == 35)
                 {
                     throw new Exception("Format_Bad7BitInt32");
                 }
                 _currentByte = source[Pos];
                 Pos = Pos + 1;
-                num |= (_currentByte & 127) << num2;
-                num2 += 7;
+                value |= (_currentByte & 127) << shift;
+                shift += 7;
             }
             while ((_currentByte & 128) != 0);
-            return num;
+            return value;
         }
 
         public static void Write7BitEncoded(int Value, BinaryWriter dest)
