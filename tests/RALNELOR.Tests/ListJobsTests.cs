@@ -125,18 +125,20 @@ namespace RALNELOR.Tests
             s.SignUp();
             var before = s.Run("drawer 2", "item mainList 0", "item wsList 0", "back", "pause", "wait 7500");
             // Read midway between the restarted loop's refreshes (5 and 10 s after the pause), then counted from just after a
-            // refresh, for less than two periods: one loop refreshes once more, a second loop adds its own. A busy machine can
-            // delay a refresh into the next window, so a window is counted again, up to three times: no loop, or a second
-            // one, shows in every window.
-            string after = null;
-            for (int tries = 0; tries < 3 && (tries == 0 || requests.Count != 1); tries++)
+            // refresh, for 8 s on this clock (the device may settle for longer after a wait): one loop refreshes once more, a
+            // second loop adds its own. A busy machine can delay a refresh into the next window, so a window is counted again,
+            // up to three times: no loop, or a second one, shows in every window.
+            int counted = 0;
+            for (int tries = 0; tries < 3 && (tries == 0 || counted != 1); tries++)
             {
                 var seen = Volatile.Read(ref requests.Count);
                 for (int i = 0; i < 600 && Volatile.Read(ref requests.Count) == seen; i++) Thread.Sleep(10);
                 Interlocked.Exchange(ref requests.Count, 0);
-                after = s.Run("wait 8000");
+                Thread.Sleep(8000);
+                counted = Volatile.Read(ref requests.Count);
             }
-            Assert.Equal(1, requests.Count);
+            var after = s.Run("wait 0");
+            Assert.Equal(1, counted);
             Assert.NotEqual(before.Split("rtDate")[1], after.Split("rtDate")[1]);
         }
     }
