@@ -172,10 +172,12 @@ Public Class MassiveTests
         Dim held As New HeldContext
         Dim before = SynchronizationContext.Current
         SynchronizationContext.SetSynchronizationContext(held)
-        Dim wait = signal.WaitAsync(TimeSpan.FromMilliseconds(1), CancellationToken.None)
+        Dim stopWaiting As New CancellationTokenSource
+        Dim wait = signal.WaitAsync(TimeSpan.FromMinutes(10), stopWaiting.Token)
         SynchronizationContext.SetSynchronizationContext(before)
 
-        ' The delay has won; what follows it waits in the context while Set runs.
+        ' The cancelled delay wins; what follows it waits in the context while Set runs.
+        stopWaiting.Cancel()
         Dim timedOut As Action = Nothing
         Assert.True(held.Posted.TryTake(timedOut, 10000))
         signal.Set()
